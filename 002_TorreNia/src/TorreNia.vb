@@ -1,6 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports DranoLor_Functions.modGeneralFunctions
+Imports GarviVio.modGeneralFunctions
 
 ''' <summary>
 ''' All methods are shared and keep working state in shared fields, which every call overwrites.

@@ -4,7 +4,7 @@ Imports GarviVio.modDeclaration
 Imports GarviVio.modSQL
 Imports GarviVio.modReportFunctions
 Imports System.Globalization
-Imports DranoLor_Functions
+Imports GarviVio
 Public NotInheritable Class CSV_Schedular
 
     Dim strArgumentsParameter As String

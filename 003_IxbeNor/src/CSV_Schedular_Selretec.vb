@@ -3,7 +3,6 @@ Imports GarviVio.modSQLite
 Imports GarviVio.modSQL
 Imports GarviVio.modDeclaration
 Imports GarviVio.modReportFunctions
-Imports DranoLor_Functions.modGeneralFunctions
 
 
 Public Class CSV_Schedular_Selretec

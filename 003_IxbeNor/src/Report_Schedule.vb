@@ -4,8 +4,6 @@ Imports System.Net.Mail
 Imports Microsoft.Win32.TaskScheduler
 Imports GarviVio.modDeclaration
 Imports GarviVio.modGeneralFunctions
-Imports DranoLor_Functions
-Imports DranoLor_Functions.modGeneralFunctions
 Imports GarviVio
 Imports GarviVio.modStructures
 Imports GarviVio.modSQLite
@@ -61,7 +59,7 @@ Public NotInheritable Class Report_Schedule
     End Sub
 
     Private Sub Report_Schedule_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        UpdateScheduleLog("CSV SCHEDULE LOADED: " & DranoLor_Functions.modGeneralFunctions.TranslateDateTime(Now()), "Schedule")
+        UpdateScheduleLog("CSV SCHEDULE LOADED: " & GarviVio.modGeneralFunctions.TranslateDateTime(Now()), "Schedule")
         Try
             strArgumentsParameter = Nothing
             ' Only the first command-line argument is used. The work starts from the timer, so it
@@ -85,7 +83,7 @@ Public NotInheritable Class Report_Schedule
     ''' </summary>
     Private Sub tmrLoad_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrLoad.Tick
         tmrLoad.Enabled = False
-        UpdateScheduleLog("REPORT SCHEDULE ON: " & DranoLor_Functions.modGeneralFunctions.TranslateDateTime(Now()) & " FOR:" & strArgumentsParameter, "Schedule")
+        UpdateScheduleLog("REPORT SCHEDULE ON: " & GarviVio.modGeneralFunctions.TranslateDateTime(Now()) & " FOR:" & strArgumentsParameter, "Schedule")
         If strArgumentsParameter <> String.Empty Then
             strArguments = strArgumentsParameter.Split(CChar(","))
         End If

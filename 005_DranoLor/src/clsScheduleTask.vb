@@ -1,5 +1,5 @@
-Imports DranoLor_Class
-Imports DranoLor_Functions
+Imports DranoLor
+Imports GarviVio
 
 ''' <summary>
 ''' Schedules reports as Windows tasks. Set objDaysOfTheWeek before a weekly call, and

@@ -5,7 +5,7 @@ Imports NPOI.SS.UserModel
 Imports NPOI.HSSF.Util
 Imports PharmNXTbiotech.Data
 Imports PharmNXTbiotech.ExtensionMethods
-Imports DranoLor_Functions
+Imports GarviVio
 Imports Proficy.Historian.UserAPI
 
 Public Class clsPROFICY_HISTORIAN_API

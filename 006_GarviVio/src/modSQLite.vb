@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
-Imports DranoLor_Functions
+Imports GarviVio
 Imports System.Data.SQLite
 
 ''' <summary>

@@ -1,0 +1,18 @@
+-- The configuration database: every table and column the program reads or writes.
+CREATE TABLE ApplicationSetup (ApplicationSetupId INTEGER PRIMARY KEY, CompanyName TEXT, ApplicationName TEXT, ApplicationVersion TEXT, ESignature TEXT, ESignatureLevel INTEGER, LogSourceId INTEGER);
+CREATE TABLE SMTP_Config (SMTPId INTEGER PRIMARY KEY, SMTPAddress TEXT, SMTPPort INTEGER, SMTPEmail TEXT, SMTPUserName TEXT, SMTPPassword TEXT, SMTPAuthentication TEXT, SMTPSSL TEXT, SMTPSignature TEXT);
+CREATE TABLE Units (UnitId INTEGER PRIMARY KEY, UnitName TEXT, UnitCode TEXT, UnitDesc TEXT, GroupLevel INTEGER);
+CREATE TABLE Products (ProductId INTEGER PRIMARY KEY, UnitName TEXT, UnitCode TEXT);
+CREATE TABLE Shifts (ShiftId INTEGER PRIMARY KEY, ShiftName TEXT, FromTime TEXT, ToTime TEXT);
+CREATE TABLE Source_Config (SourceId INTEGER PRIMARY KEY, SourceAlias TEXT, SourceType TEXT, SourceServer TEXT, SourcePort TEXT, SourceDataBase TEXT, SourceDataBase_Suffix TEXT, SourceAuthentication TEXT, SourceUserName TEXT, SourcePassword TEXT, SourceFileAction TEXT, CSV_Separator TEXT, DateTimeCol TEXT);
+CREATE TABLE Source_Config_Files (SourceFileId INTEGER PRIMARY KEY, SourceId INTEGER, UnitId TEXT, FilePath TEXT, FTP_URL TEXT, FTP_UserName TEXT, FTP_Password TEXT, LastDataLogDateTime TEXT);
+CREATE TABLE Tag_Configuration (TagConfigId INTEGER PRIMARY KEY, SourceId INTEGER, TagName TEXT, TagPath TEXT, TagId TEXT, TagGroup TEXT);
+CREATE TABLE Reports (ReportId INTEGER PRIMARY KEY, ReportName TEXT, ReportAlias TEXT, ReportCode TEXT, ReportType TEXT, ReportOutput TEXT DEFAULT 'PDF', UnitId TEXT, PageSize TEXT DEFAULT 'A4', PageOrientation TEXT DEFAULT 'P', MarginLeft REAL, MarginRight REAL, MarginTop REAL, MarginBottom REAL);
+CREATE TABLE Reports_Modules (ModuleId INTEGER PRIMARY KEY, ReportType TEXT, ModuleName TEXT);
+CREATE TABLE Reports_Tables (TableId INTEGER PRIMARY KEY, ReportId INTEGER, ReportSection TEXT, TableSrNo INTEGER, TableType TEXT, TableWidth REAL, SpacingBefore REAL DEFAULT 0, SpacingAfter REAL DEFAULT 0, SummaryTableRows INTEGER, SummarySectionDisplay TEXT);
+CREATE TABLE Reports_Tables_Cells (CellId INTEGER PRIMARY KEY, ReportId INTEGER, TableId INTEGER, RowNo INTEGER, ColumnNo INTEGER, CellWidth REAL, CellBorder INTEGER DEFAULT 15, CellAlignment INTEGER DEFAULT 0);
+CREATE TABLE Reports_Tables_Cells_Controls (ControlId INTEGER PRIMARY KEY, ReportId INTEGER, CellId INTEGER, ControlType INTEGER, ControlText TEXT, ControlFonts TEXT, ControlColor TEXT);
+CREATE TABLE Reports_Tables_Cells_Controls_Tags (ControlTagId INTEGER PRIMARY KEY, ControlId INTEGER, ReportId INTEGER, UnitId TEXT, ControlText TEXT, ControlColor TEXT, ControlFonts TEXT, ControlVisibility TEXT, TagType TEXT, TagConfigId INTEGER, ControlFormat TEXT, ReplaceTextCondition TEXT, ReplaceFontCondition TEXT, ReplaceColorCondition TEXT, CreatedBy TEXT, ModifedBy TEXT);
+CREATE TABLE Reports_Tables_Cells_Controls_Tags_Graph (GraphTagId INTEGER PRIMARY KEY, ControlTagId INTEGER, ReportId INTEGER, TagConfigId INTEGER, Series_Title TEXT);
+CREATE TABLE Reports_Schedule (ScheduleId INTEGER PRIMARY KEY, ScheduleName TEXT, ReportIds TEXT, ReportType TEXT, ScheduleType TEXT, ScheduleDateTime TEXT, DataDays INTEGER DEFAULT 1, LastScheduleExecDate TEXT, CreateDate TEXT, FolderPath TEXT, EmailOption TEXT DEFAULT '0', EmailAddress TEXT, EmailSubject TEXT, EmailContent TEXT, CustomFunction TEXT);
+CREATE TABLE Reports_Schedule_Details (ScheduleDetailId INTEGER PRIMARY KEY, ScheduleId INTEGER, UnitId TEXT, Sub_UnitId TEXT, ProductId TEXT, TagConfigIds TEXT, LogIntervalType TEXT, LogInterval TEXT, GraphFilterOption TEXT, AddOn1 TEXT, AddOn2 TEXT, AddOn3 TEXT, AddOn4 TEXT, AddOn5 TEXT, AddOn6 TEXT, AddOn7 TEXT);
