@@ -16,6 +16,10 @@ namespace TalneFen
     [Guid("DFE64768-CCD1-4576-A47D-05ACA1E69CED"), ComSourceInterfaces("TalneFen.DIOPCGroupEvent\0\0"), DefaultMember("OPCItems"), ClassInterface(ClassInterfaceType.None), TypeLibType(TypeLibTypeFlags.FCanCreate), ComImport]
     public class OPCGroupClass : IOPCGroup, OPCGroup, DIOPCGroupEvent_Event
     {
+        public virtual extern event DIOPCGroupEvent_DataChangeEventHandler DataChange;
+        public virtual extern event DIOPCGroupEvent_AsyncReadCompleteEventHandler AsyncReadComplete;
+        public virtual extern event DIOPCGroupEvent_AsyncWriteCompleteEventHandler AsyncWriteComplete;
+        public virtual extern event DIOPCGroupEvent_AsyncCancelCompleteEventHandler AsyncCancelComplete;
         // Methods
         [MethodImpl(MethodImplOptions.InternalCall), DispId(0x60010014)]
         public virtual extern void SyncRead([In] short Source, [In] int NumItems, [In] ref Array  ServerHandles, [Out] out Array  Values, [Out] out Array  Errors, [MarshalAs(UnmanagedType.Struct), Optional, Out] out object Qualities, [MarshalAs(UnmanagedType.Struct), Optional, Out] out object TimeStamps);

@@ -17,6 +17,7 @@ namespace TalneFen
     [Guid("3088F151-40A7-4B34-9384-56F1BC1DEE9C"), ClassInterface(ClassInterfaceType.None), ComSourceInterfaces("TalneFen.DIOPCGroupsEvent\0\0"), TypeLibType(TypeLibTypeFlags.FCanCreate), ComImport, DefaultMember("Item")]
     public class OPCGroupsClass : IOPCGroups, OPCGroups, DIOPCGroupsEvent_Event, IEnumerable
     {
+        public virtual extern event DIOPCGroupsEvent_GlobalDataChangeEventHandler GlobalDataChange;
         // Methods
         [DispId(-4), MethodImpl(MethodImplOptions.InternalCall), TypeLibFunc(TypeLibFuncFlags.FRestricted)]
         [return: MarshalAs(UnmanagedType.CustomMarshaler, MarshalCookie="", MarshalType="System.Runtime.InteropServices.CustomMarshalers.EnumeratorToEnumVariantMarshaler, CustomMarshalers, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")]

@@ -1,0 +1,96 @@
+namespace TalneFen
+{
+    using System.Runtime.InteropServices;
+
+    /// <summary>
+    /// The other half of the event providers: the events forward to the add_ and remove_ methods,
+    /// and Finalize, which Dispose calls, unadvises every sink still connected and releases the
+    /// connection point.
+    /// </summary>
+    internal sealed partial class DIOPCGroupEvent_EventProvider
+    {
+        event DIOPCGroupEvent_DataChangeEventHandler DIOPCGroupEvent_Event.DataChange { add { add_DataChange(value); } remove { remove_DataChange(value); } }
+        event DIOPCGroupEvent_AsyncReadCompleteEventHandler DIOPCGroupEvent_Event.AsyncReadComplete { add { add_AsyncReadComplete(value); } remove { remove_AsyncReadComplete(value); } }
+        event DIOPCGroupEvent_AsyncWriteCompleteEventHandler DIOPCGroupEvent_Event.AsyncWriteComplete { add { add_AsyncWriteComplete(value); } remove { remove_AsyncWriteComplete(value); } }
+        event DIOPCGroupEvent_AsyncCancelCompleteEventHandler DIOPCGroupEvent_Event.AsyncCancelComplete { add { add_AsyncCancelComplete(value); } remove { remove_AsyncCancelComplete(value); } }
+
+#pragma warning disable CS0465
+        public void Finalize()
+#pragma warning restore CS0465
+        {
+            lock (this)
+            {
+                try
+                {
+                    if (m_ConnectionPoint != null)
+                    {
+                        foreach (DIOPCGroupEvent_SinkHelper helper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                        }
+                        Marshal.ReleaseComObject(m_ConnectionPoint);
+                    }
+                }
+                catch (System.Exception)
+                {
+                }
+            }
+        }
+    }
+
+    internal sealed partial class DIOPCGroupsEvent_EventProvider
+    {
+        event DIOPCGroupsEvent_GlobalDataChangeEventHandler DIOPCGroupsEvent_Event.GlobalDataChange { add { add_GlobalDataChange(value); } remove { remove_GlobalDataChange(value); } }
+
+#pragma warning disable CS0465
+        public void Finalize()
+#pragma warning restore CS0465
+        {
+            lock (this)
+            {
+                try
+                {
+                    if (m_ConnectionPoint != null)
+                    {
+                        foreach (DIOPCGroupsEvent_SinkHelper helper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                        }
+                        Marshal.ReleaseComObject(m_ConnectionPoint);
+                    }
+                }
+                catch (System.Exception)
+                {
+                }
+            }
+        }
+    }
+
+    internal sealed partial class DIOPCServerEvent_EventProvider
+    {
+        event DIOPCServerEvent_ServerShutDownEventHandler DIOPCServerEvent_Event.ServerShutDown { add { add_ServerShutDown(value); } remove { remove_ServerShutDown(value); } }
+
+#pragma warning disable CS0465
+        public void Finalize()
+#pragma warning restore CS0465
+        {
+            lock (this)
+            {
+                try
+                {
+                    if (m_ConnectionPoint != null)
+                    {
+                        foreach (DIOPCServerEvent_SinkHelper helper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                        }
+                        Marshal.ReleaseComObject(m_ConnectionPoint);
+                    }
+                }
+                catch (System.Exception)
+                {
+                }
+            }
+        }
+    }
+}
