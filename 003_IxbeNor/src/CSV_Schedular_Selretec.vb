@@ -80,16 +80,16 @@ Public Class CSV_Schedular_Selretec
             For Each st As String In objFiles
                 If MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() = String.Empty Then
                     Try
-                        If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE") Then
-                            IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE")
+                        If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString()) Then
+                            IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString())
                         End If
-                        If IO.File.Exists(Application.StartupPath & "\CSV_FILE\" & IO.Path.GetFileName(st.ToUpper())) Then
-                            IO.File.Delete(Application.StartupPath & "\CSV_FILE\" & IO.Path.GetFileName(st.ToUpper()))
+                        If IO.File.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper())) Then
+                            IO.File.Delete(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()))
                         End If
                         If MySource_Config_DataTable.Rows(0)("SourceFileAction").ToString = "M" Then
-                            IO.File.Move(st, Application.StartupPath & "\CSV_FILE\" & IO.Path.GetFileName(st.ToUpper()))
+                            IO.File.Move(st, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()))
                         Else
-                            IO.File.Copy(st, Application.StartupPath & "\CSV_FILE\" & IO.Path.GetFileName(st.ToUpper()), True)
+                            IO.File.Copy(st, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()), True)
                         End If
                     Catch ex As Exception
                         UpdateScheduleLog(strFilePath & " UNABLE TO MOVE:- " & ex.Message, FileName)
@@ -121,7 +121,7 @@ Public Class CSV_Schedular_Selretec
                         Continue For
                     End Try
                 Else
-                    MyCSVLogData = MyCSVDataTable
+                    MyCSVLogData = FormatData(MyCSVDataTable)
                 End If
                 Call GetSqlconnectionString(MySource_Config_DataTable.Rows(0)("SourceId").ToString(), False)
                 strQuery = "Select column_name from information_schema.columns where table_name='CSV_Data'"
