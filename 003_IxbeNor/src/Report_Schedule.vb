@@ -315,9 +315,9 @@ Public NotInheritable Class Report_Schedule
                     ReportFormDataTable.Rows(0)("Unit_Name") = String.Empty
                     ReportFormDataTable.Rows(0)("Unit_Code") = String.Empty
                     ReportFormDataTable.Rows(0)("Unit_Desc") = String.Empty
-                    If Reports_Schedule_Details_DT.Rows(0)("UnitId") & "" <> String.Empty Then
-                        ReportFormDataTable.Rows(0)("UnitId") = Reports_Schedule_Details_DT.Rows(0)("UnitId") & ""
-                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Units WHERE UnitId=" & Reports_Schedule_Details_DT.Rows(0)("UnitId"), strConfigDBName, True)
+                    If Reports_Schedule_Details_DT.Rows(intLoop)("UnitId") & "" <> String.Empty Then
+                        ReportFormDataTable.Rows(0)("UnitId") = Reports_Schedule_Details_DT.Rows(intLoop)("UnitId") & ""
+                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Units WHERE UnitId=" & Reports_Schedule_Details_DT.Rows(intLoop)("UnitId"), strConfigDBName, True)
                         If Not Temp_DT Is Nothing AndAlso Temp_DT.Rows.Count > 0 Then
                             ReportFormDataTable.Rows(0)("Unit_Name") = Temp_DT.Rows(0)("UnitName") & ""
                             ReportFormDataTable.Rows(0)("Unit_Code") = Temp_DT.Rows(0)("UnitCode") & ""
@@ -331,9 +331,9 @@ Public NotInheritable Class Report_Schedule
                     ReportFormDataTable.Rows(0)("Sub_Unit_Name") = String.Empty
                     ReportFormDataTable.Rows(0)("Sub_Unit_Code") = String.Empty
                     ReportFormDataTable.Rows(0)("Sub_Unit_Desc") = String.Empty
-                    If Reports_Schedule_Details_DT.Rows(0)("Sub_UnitId") & "" <> String.Empty Then
-                        ReportFormDataTable.Rows(0)("Sub_UnitId") = Reports_Schedule_Details_DT.Rows(0)("Sub_UnitId") & ""
-                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Units WHERE UnitId=" & Reports_Schedule_Details_DT.Rows(0)("Sub_UnitId"), strConfigDBName, True)
+                    If Reports_Schedule_Details_DT.Rows(intLoop)("Sub_UnitId") & "" <> String.Empty Then
+                        ReportFormDataTable.Rows(0)("Sub_UnitId") = Reports_Schedule_Details_DT.Rows(intLoop)("Sub_UnitId") & ""
+                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Units WHERE UnitId=" & Reports_Schedule_Details_DT.Rows(intLoop)("Sub_UnitId"), strConfigDBName, True)
                         If Not Temp_DT Is Nothing AndAlso Temp_DT.Rows.Count > 0 Then
                             ReportFormDataTable.Rows(0)("Sub_Unit_Name") = Temp_DT.Rows(0)("UnitName") & ""
                             ReportFormDataTable.Rows(0)("Sub_Unit_Code") = Temp_DT.Rows(0)("UnitCode") & ""
@@ -346,9 +346,9 @@ Public NotInheritable Class Report_Schedule
                     ReportFormDataTable.Rows(0)("ProductId") = String.Empty
                     ReportFormDataTable.Rows(0)("ProductName") = String.Empty
                     ReportFormDataTable.Rows(0)("ProductCode") = String.Empty
-                    If Reports_Schedule_Details_DT.Rows(0)("ProductId") & "" <> String.Empty Then
-                        ReportFormDataTable.Rows(0)("ProductId") = Reports_Schedule_Details_DT.Rows(0)("ProductId") & ""
-                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Products WHERE ProductId=" & Reports_Schedule_Details_DT.Rows(0)("ProductId"), strConfigDBName, True)
+                    If Reports_Schedule_Details_DT.Rows(intLoop)("ProductId") & "" <> String.Empty Then
+                        ReportFormDataTable.Rows(0)("ProductId") = Reports_Schedule_Details_DT.Rows(intLoop)("ProductId") & ""
+                        Temp_DT = GetSQLiteDataTable("SELECT * FROM Products WHERE ProductId=" & Reports_Schedule_Details_DT.Rows(intLoop)("ProductId"), strConfigDBName, True)
                         If Not Temp_DT Is Nothing AndAlso Temp_DT.Rows.Count > 0 Then
                             ReportFormDataTable.Rows(0)("ProductName") = Temp_DT.Rows(0)("UnitName") & ""
                             ReportFormDataTable.Rows(0)("ProductCode") = Temp_DT.Rows(0)("UnitCode") & ""
@@ -358,7 +358,7 @@ Public NotInheritable Class Report_Schedule
                         End If
                     End If
                     ReportFormDataTable.Rows(0)("LogSection") = String.Empty
-                    ReportFormDataTable.Rows(0)("TagConfigIds") = Reports_Schedule_Details_DT.Rows(0)("TagConfigIds") & ""
+                    ReportFormDataTable.Rows(0)("TagConfigIds") = Reports_Schedule_Details_DT.Rows(intLoop)("TagConfigIds") & ""
                     ReportFormDataTable.Rows(0)("Tag_Name") = String.Empty
                     ReportFormDataTable.Rows(0)("BatchNo") = String.Empty
                     ReportFormDataTable.Rows(0)("BatchId") = String.Empty
@@ -385,25 +385,25 @@ Public NotInheritable Class Report_Schedule
                     ' intLogInterval is held in seconds. For example, "m" with 5 gives 300, and
                     ' "s" with 5 gives 5. Val turns a non-numeric value into 0, while CInt throws
                     ' on one. Any other type gives 1 second, and the label is set without a unit.
-                    If Reports_Schedule_Details_DT.Rows(0)("LogIntervalType") & "" = "m" Then
-                        ReportFormDataTable.Rows(0)("LogInterval") = Reports_Schedule_Details_DT.Rows(0)("LogInterval") & " (In Min)"
-                        intLogInterval = Val(Reports_Schedule_Details_DT.Rows(0)("LogInterval")) * 60
-                    ElseIf Reports_Schedule_Details_DT.Rows(0)("LogIntervalType") & "" = "s" Then
-                        ReportFormDataTable.Rows(0)("LogInterval") = Reports_Schedule_Details_DT.Rows(0)("LogInterval") & " (In Sec)"
-                        intLogInterval = CInt(Reports_Schedule_Details_DT.Rows(0)("LogInterval"))
+                    If Reports_Schedule_Details_DT.Rows(intLoop)("LogIntervalType") & "" = "m" Then
+                        ReportFormDataTable.Rows(0)("LogInterval") = Reports_Schedule_Details_DT.Rows(intLoop)("LogInterval") & " (In Min)"
+                        intLogInterval = Val(Reports_Schedule_Details_DT.Rows(intLoop)("LogInterval")) * 60
+                    ElseIf Reports_Schedule_Details_DT.Rows(intLoop)("LogIntervalType") & "" = "s" Then
+                        ReportFormDataTable.Rows(0)("LogInterval") = Reports_Schedule_Details_DT.Rows(intLoop)("LogInterval") & " (In Sec)"
+                        intLogInterval = CInt(Reports_Schedule_Details_DT.Rows(intLoop)("LogInterval"))
                     Else
                         ReportFormDataTable.Rows(0)("LogInterval") = 1
                         intLogInterval = 1
                     End If
                     ReportFormDataTable.Rows(0)("CurrentUser") = "Auto Schedule"
-                    ReportFormDataTable.Rows(0)("GraphFilterOption") = Reports_Schedule_Details_DT.Rows(0)("GraphFilterOption") & ""
-                    ReportFormDataTable.Rows(0)("AddOn1") = Reports_Schedule_Details_DT.Rows(0)("AddOn1") & ""
-                    ReportFormDataTable.Rows(0)("AddOn2") = Reports_Schedule_Details_DT.Rows(0)("AddOn2") & ""
-                    ReportFormDataTable.Rows(0)("AddOn3") = Reports_Schedule_Details_DT.Rows(0)("AddOn3") & ""
-                    ReportFormDataTable.Rows(0)("AddOn4") = Reports_Schedule_Details_DT.Rows(0)("AddOn4") & ""
-                    ReportFormDataTable.Rows(0)("AddOn5") = Reports_Schedule_Details_DT.Rows(0)("AddOn5") & ""
-                    ReportFormDataTable.Rows(0)("AddOn6") = Reports_Schedule_Details_DT.Rows(0)("AddOn6") & ""
-                    ReportFormDataTable.Rows(0)("AddOn7") = Reports_Schedule_Details_DT.Rows(0)("AddOn7") & ""
+                    ReportFormDataTable.Rows(0)("GraphFilterOption") = Reports_Schedule_Details_DT.Rows(intLoop)("GraphFilterOption") & ""
+                    ReportFormDataTable.Rows(0)("AddOn1") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn1") & ""
+                    ReportFormDataTable.Rows(0)("AddOn2") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn2") & ""
+                    ReportFormDataTable.Rows(0)("AddOn3") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn3") & ""
+                    ReportFormDataTable.Rows(0)("AddOn4") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn4") & ""
+                    ReportFormDataTable.Rows(0)("AddOn5") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn5") & ""
+                    ReportFormDataTable.Rows(0)("AddOn6") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn6") & ""
+                    ReportFormDataTable.Rows(0)("AddOn7") = Reports_Schedule_Details_DT.Rows(intLoop)("AddOn7") & ""
 
                     ' Both calls read ReportFormDataTable row 0, so they must follow the field
                     ' assignments above.
