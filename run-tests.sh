@@ -1,16 +1,26 @@
 #!/usr/bin/env bash
 # Builds every part and runs all tests under Mono; ends with one line "N passed, N failed".
+# The tests' servers run on this machine only: the SQL Server stand-in, an SMTP and an FTP server.
 set -u
 cd "$(dirname "$0")"
 dotnet build Reporting.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: *//')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-export MONO_IOMAP=all
-log=$(mktemp)
+work=$(mktemp -d)
+export MONO_IOMAP=all SQLSERVER_PORT=14330 SMTP_PORT=2525 SMTP_LOG="$work/smtp.log" FTP_PORT=2121 FTP_ROOT="$work/ftp"
+mkdir -p "$FTP_ROOT"
+mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "$SQLSERVER_PORT" "$work/sqlserver" >"$work/sqlserver.log" 2>&1 &
+servers=$!
+/usr/bin/python3 -u -m aiosmtpd -n -l "127.0.0.1:$SMTP_PORT" >"$SMTP_LOG" 2>&1 &
+servers="$servers $!"
+/usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$FTP_PORT" -d "$FTP_ROOT" -u plant -P plant >"$work/ftp.log" 2>&1 &
+servers="$servers $!"
+trap 'kill $servers 2>/dev/null; rm -rf "$work"' EXIT
+sleep 2
+log="$work/xunit.log"
 xvfb-run -a mono "$runner" */tests/bin/Debug/net48/*.Tests.dll -noshadow -parallel none 2>&1 | tee "$log"
-read -r total failed < <(grep -oE 'Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+' "$log" |
-  awk -F'[:,] *' '{t += $2; f += $4 + $6; s += $8} END {print t - s, f}')
-rm -f "$log"
+read -r total failed < <(grep -oE 'Total: +[0-9]+, Errors: +[0-9]+, Failed: +[0-9]+, Skipped: +[0-9]+' "$log" |
+  awk -F'[^0-9]+' '{t += $2; f += $3 + $4; s += $5} END {print t - s, f}')
 [ -n "${total:-}" ] || { echo "0 passed, 1 failed"; exit 1; }
 echo "$((total - failed)) passed, $failed failed"
 [ "$failed" -eq 0 ]

@@ -142,15 +142,13 @@ Public Module modSQLite
             SQLiteConn = New SQLiteConnection("data source =" & strDBPath & strActiveDB & ";Password =" & strDBPassword)
             SQLiteConn.Open()
             MyCommand = New SQLiteCommand(strQuery, SQLiteConn)
-            Return MyCommand.ExecuteReader
+            ' The connection stays open for the reader and closes with it.
+            Return MyCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Information)
             Return Nothing
         Finally
             If Not IsNothing(MyDataAdapter) Then MyDataAdapter.Dispose()
-            If Not IsNothing(SQLiteConn) Then
-                If SQLiteConn.State = ConnectionState.Open Then SQLiteConn.Close()
-            End If
         End Try
     End Function
 
