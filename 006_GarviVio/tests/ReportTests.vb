@@ -1,0 +1,122 @@
+Imports System.IO
+Imports GarviVio
+Imports Proficy.Historian.UserAPI
+Imports Xunit
+
+''' <summary>
+''' A report with a page header (company and report name), a data-log table of two historian
+''' tags, a summary table and a footer with the page number, generated for 10:00 to 12:00.
+''' </summary>
+Public Class ReportTests
+    Public Sub New()
+        CreateConfigDatabase()
+        IHUAPI.ArchiveFolder = strDBPath
+        Dim strLines As New List(Of String)
+        For intMinute As Integer = 0 To 120 Step 2
+            Dim strTime As String = TranslateDateTime(New Date(2026, 12, 14, 10, 0, 0).AddMinutes(intMinute).ToUniversalTime)
+            strLines.Add("TT101," & strTime & "," & (20 + intMinute / 10).ToString(Globalization.CultureInfo.InvariantCulture))
+            strLines.Add("PT101," & strTime & ",1.5")
+        Next
+        File.WriteAllLines(Path.Combine(strDBPath, "HIST1.csv"), strLines)
+        UpdateSQLLiteTabelQuery("INSERT INTO ApplicationSetup (CompanyName, ApplicationName) VALUES ('Acme Plant', 'Plant Reporting');
+INSERT INTO Source_Config (SourceId, SourceAlias, SourceType, SourceServer) VALUES (3, 'Historian', 'PROFICY HISTORIAN', 'HIST1');
+INSERT INTO Tag_Configuration VALUES (1, 3, 'TT101', 'TT101', 'TT101', ''), (2, 3, 'PT101', 'PT101', 'PT101', '');
+INSERT INTO Reports (ReportId, ReportName, ReportAlias, ReportCode, ReportType, ReportOutput) VALUES (1, 'Daily', 'Daily Log', 'DL1', 'DL', 'PDF');
+INSERT INTO Reports_Tables (TableId, ReportId, ReportSection, TableSrNo, TableType) VALUES (1, 1, 'PH', 1, 'STD'), (2, 1, 'DS', 1, 'DAT'), (3, 1, 'PF', 1, 'STD'), (4, 1, 'DS', 2, 'STD');
+INSERT INTO Reports_Tables_Cells (CellId, ReportId, TableId, RowNo, ColumnNo, CellWidth) VALUES (1, 1, 1, 0, 0, 1), (2, 1, 1, 0, 1, 1),
+ (3, 1, 2, 0, 0, 1), (4, 1, 2, 0, 1, 1), (5, 1, 2, 0, 2, 1), (6, 1, 2, 1, 0, 1), (7, 1, 2, 1, 1, 1), (8, 1, 2, 1, 2, 1), (9, 1, 3, 0, 0, 1),
+ (10, 1, 4, 0, 0, 1), (11, 1, 4, 0, 1, 1), (12, 1, 4, 0, 2, 1);
+INSERT INTO Reports_Tables_Cells_Controls (ControlId, ReportId, CellId, ControlType, ControlText, ControlFonts, ControlColor) VALUES
+ (1, 1, 1, 40, '', 'Arial, 12pt, style=Bold', 'Black'), (2, 1, 2, 340, '', 'Arial, 12pt', 'Black'),
+ (3, 1, 3, 380, 'Time', 'Arial, 9pt', 'Black'), (4, 1, 4, 380, 'TT101', 'Arial, 9pt', 'Black'), (5, 1, 5, 380, 'PT101', 'Arial, 9pt', 'Black'),
+ (6, 1, 6, 221, '', 'Arial, 9pt', 'Black'), (7, 1, 7, 342, '', 'Arial, 9pt', 'Blue'), (8, 1, 8, 342, '', 'Arial, 9pt', 'Blue'), (9, 1, 9, 300, '', 'Arial, 9pt', 'Black'),
+ (10, 1, 10, 364, '', 'Arial, 9pt', 'Black'), (11, 1, 11, 365, '', 'Arial, 9pt', 'Black'), (12, 1, 12, 366, '', 'Arial, 9pt', 'Black');
+INSERT INTO Reports_Tables_Cells_Controls_Tags (ControlTagId, ControlId, ReportId, TagConfigId) VALUES (1, 7, 1, 1), (2, 8, 1, 2), (3, 10, 1, 1), (4, 11, 1, 1), (5, 12, 1, 1);", strConfigDBName, False)
+        Reports_DT = GetSQLiteDataTable("SELECT * FROM Reports", strConfigDBName, False)
+        Reports_Tables_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables", strConfigDBName, False)
+        Reports_Tables_Cells_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells", strConfigDBName, False)
+        Reports_Tables_Cells_Controls_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells_Controls", strConfigDBName, False)
+        Reports_Tables_Cells_Controls_Tags_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells_Controls_Tags", strConfigDBName, False)
+        Reports_Tables_Cells_Controls_Graph_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells_Controls_Tags_Graph", strConfigDBName, False)
+        Reports_Tag_DataTable = GetSQLiteDataTable("SELECT RTCCT.TagConfigId, TagPath, SC.*, RT.* FROM Reports_Tables_Cells_Controls_Tags RTCCT
+            INNER JOIN Reports_Tables_Cells_Controls RTCC ON RTCCT.ControlId = RTCC.ControlId INNER JOIN Reports_Tables_Cells RTC ON RTCC.CellId = RTC.CellId
+            INNER JOIN Reports_Tables RT ON RTC.TableId = RT.TableId INNER JOIN Tag_Configuration TC ON RTCCT.TagConfigId = TC.TagConfigId
+            INNER JOIN Source_Config SC ON SC.SourceId = TC.SourceId", strConfigDBName, False)
+        ApplicationSetup_DT = Nothing
+        CreateReportFormDataTable()
+        ReportFormDataTable.Rows.Add()
+        ReportFormDataTable.Rows(0)("FromDateTime") = "2026-12-14 10:00:00"
+        ReportFormDataTable.Rows(0)("ToDateTime") = "2026-12-14 12:00:00"
+        ReportFormDataTable.Rows(0)("ReportName") = "Daily Log"
+        ReportFormDataTable.Rows(0)("UnitId") = String.Empty
+        ReportFormDataTable.Rows(0)("Sub_UnitId") = String.Empty
+        intLogInterval = 60
+    End Sub
+
+    Private Shared Function PdfText(ByVal strFile As String, Optional ByVal strMode As String = "-layout") As String()
+        Dim objStart As New ProcessStartInfo("pdftotext", strMode & " """ & strFile & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using objProcess As Process = Process.Start(objStart)
+            Return objProcess.StandardOutput.ReadToEnd.Split(ChrW(12))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub EveryPageHasTheHeaderFooterPageCountAndUnlicensedWatermark()
+        strApplicationLicense = "NL"
+        Dim objReport As New clsCreateReport
+        objReport.CreateReport(1, "R", Nothing)
+        Dim strPages() As String = PdfText(pdfPath).Where(Function(p) p.Trim <> String.Empty).ToArray
+        Assert.True(strPages.Length > 1)
+        ' The rotated watermark comes out letter by letter, in drawing order.
+        Dim strRawPages() As String = PdfText(pdfPath, "-raw")
+        For intPage As Integer = 0 To strPages.Length - 1
+            Assert.Contains("Acme Plant", strPages(intPage))
+            Assert.Contains("Daily Log", strPages(intPage))
+            Assert.Matches("Page " & (intPage + 1) & " of\s+" & strPages.Length, strPages(intPage))
+            Assert.Contains("DEMOAPPPLICATION", Text.RegularExpressions.Regex.Replace(strRawPages(intPage), "\s", ""))
+        Next
+        Dim strAll As String = String.Join(vbLf, strPages)
+        Assert.Contains("2026-12-14 10:00:00", strAll)
+        Assert.Contains("2026-12-14 12:00:00", strAll)
+        Assert.Matches("2026-12-14 10:01:00\s+20\.1\s+1\.5", strAll)
+        Assert.Matches("20\.00\s+32\.00\s+26\.00", strAll)
+        strApplicationLicense = String.Empty
+        objReport.CreateReport(1, "R", Nothing)
+        Assert.DoesNotContain("DEMO", String.Join(vbLf, PdfText(pdfPath)))
+    End Sub
+
+    <Fact>
+    Public Sub TagValuesComeOneRowPerLogTimeHoldingTheLastValue()
+        intLogInterval = 90
+        Dim dtData As DataTable = New clsCreateReport().TableDataTable(2, "DAT")
+        Assert.Equal({"LogDateTime", "[1]", "[2]"}, dtData.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(81, dtData.Rows.Count)
+        Assert.Equal("2026-12-14 10:01:30", dtData.Rows(1)("LogDateTime"))
+        Assert.Equal("20.15", dtData.Rows(1)("[1]"))
+        Assert.Equal(0, New clsCreateReport().TableDataTable(2, "Formula").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AReportWhoseOutputIsNotPdfIsAWorkbook()
+        Reports_DT.Rows(0)("ReportOutput") = "XLSX"
+        Call New clsCreateReport_1_1().CreateReport(1, "R", Nothing, True)
+        Using objStream As New FileStream(pdfPath, FileMode.Open), objWorkbook As New ClosedXML.Excel.XLWorkbook(objStream)
+            Dim objSheet = objWorkbook.Worksheet(1)
+            Assert.Equal("Time", objSheet.Cell(1, 1).GetString)
+            Assert.Equal("1.5", objSheet.Cell(2, 3).GetString)
+            Assert.Equal(124, objSheet.LastRowUsed.RowNumber)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SummariesOverTheTagValues()
+        Dim dblValues As New List(Of Double) From {20, 30, 25}
+        Assert.Equal("20.00", clsiTextSharpClass.Summary(Control_Type.Summary_Min, dblValues))
+        Assert.Equal("30.00", clsiTextSharpClass.Summary(Control_Type.Summary_Max, dblValues))
+        Assert.Equal("25.00", clsiTextSharpClass.Summary(Control_Type.Summary_Avg, dblValues))
+        Assert.Equal("75.00", clsiTextSharpClass.Summary(Control_Type.Summary_Sum, dblValues))
+        Assert.Equal("25.00", clsiTextSharpClass.Summary(Control_Type.Summary_MKT, New List(Of Double) From {25, 25}))
+        Assert.Equal("26.26", clsiTextSharpClass.Summary(Control_Type.Summary_MKT, New List(Of Double) From {20, 30}))
+        Assert.Equal(String.Empty, clsiTextSharpClass.Summary(Control_Type.Summary_Avg, New List(Of Double)))
+    End Sub
+End Class
