@@ -11,27 +11,8 @@ Public Class ReportTests
     Public Sub New()
         CreateConfigDatabase()
         IHUAPI.ArchiveFolder = strDBPath
-        Dim strLines As New List(Of String)
-        For intMinute As Integer = 0 To 120 Step 2
-            Dim strTime As String = TranslateDateTime(New Date(2026, 12, 14, 10, 0, 0).AddMinutes(intMinute).ToUniversalTime)
-            strLines.Add("TT101," & strTime & "," & (20 + intMinute / 10).ToString(Globalization.CultureInfo.InvariantCulture))
-            strLines.Add("PT101," & strTime & ",1.5")
-        Next
-        File.WriteAllLines(Path.Combine(strDBPath, "HIST1.csv"), strLines)
-        UpdateSQLLiteTabelQuery("INSERT INTO ApplicationSetup (CompanyName, ApplicationName) VALUES ('Acme Plant', 'Plant Reporting');
-INSERT INTO Source_Config (SourceId, SourceAlias, SourceType, SourceServer) VALUES (3, 'Historian', 'PROFICY HISTORIAN', 'HIST1');
-INSERT INTO Tag_Configuration VALUES (1, 3, 'TT101', 'TT101', 'TT101', ''), (2, 3, 'PT101', 'PT101', 'PT101', '');
-INSERT INTO Reports (ReportId, ReportName, ReportAlias, ReportCode, ReportType, ReportOutput) VALUES (1, 'Daily', 'Daily Log', 'DL1', 'DL', 'PDF');
-INSERT INTO Reports_Tables (TableId, ReportId, ReportSection, TableSrNo, TableType) VALUES (1, 1, 'PH', 1, 'STD'), (2, 1, 'DS', 1, 'DAT'), (3, 1, 'PF', 1, 'STD'), (4, 1, 'DS', 2, 'STD');
-INSERT INTO Reports_Tables_Cells (CellId, ReportId, TableId, RowNo, ColumnNo, CellWidth) VALUES (1, 1, 1, 0, 0, 1), (2, 1, 1, 0, 1, 1),
- (3, 1, 2, 0, 0, 1), (4, 1, 2, 0, 1, 1), (5, 1, 2, 0, 2, 1), (6, 1, 2, 1, 0, 1), (7, 1, 2, 1, 1, 1), (8, 1, 2, 1, 2, 1), (9, 1, 3, 0, 0, 1),
- (10, 1, 4, 0, 0, 1), (11, 1, 4, 0, 1, 1), (12, 1, 4, 0, 2, 1);
-INSERT INTO Reports_Tables_Cells_Controls (ControlId, ReportId, CellId, ControlType, ControlText, ControlFonts, ControlColor) VALUES
- (1, 1, 1, 40, '', 'Arial, 12pt, style=Bold', 'Black'), (2, 1, 2, 340, '', 'Arial, 12pt', 'Black'),
- (3, 1, 3, 380, 'Time', 'Arial, 9pt', 'Black'), (4, 1, 4, 380, 'TT101', 'Arial, 9pt', 'Black'), (5, 1, 5, 380, 'PT101', 'Arial, 9pt', 'Black'),
- (6, 1, 6, 221, '', 'Arial, 9pt', 'Black'), (7, 1, 7, 342, '', 'Arial, 9pt', 'Blue'), (8, 1, 8, 342, '', 'Arial, 9pt', 'Blue'), (9, 1, 9, 300, '', 'Arial, 9pt', 'Black'),
- (10, 1, 10, 364, '', 'Arial, 9pt', 'Black'), (11, 1, 11, 365, '', 'Arial, 9pt', 'Black'), (12, 1, 12, 366, '', 'Arial, 9pt', 'Black');
-INSERT INTO Reports_Tables_Cells_Controls_Tags (ControlTagId, ControlId, ReportId, TagConfigId) VALUES (1, 7, 1, 1), (2, 8, 1, 2), (3, 10, 1, 1), (4, 11, 1, 1), (5, 12, 1, 1);", strConfigDBName, False)
+        WriteArchive(strDBPath, New Date(2026, 12, 14, 10, 0, 0), 120)
+        UpdateSQLLiteTabelQuery(DailyLogReport(), strConfigDBName, False)
         Reports_DT = GetSQLiteDataTable("SELECT * FROM Reports", strConfigDBName, False)
         Reports_Tables_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables", strConfigDBName, False)
         Reports_Tables_Cells_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells", strConfigDBName, False)
