@@ -18,9 +18,16 @@ servers="$servers $!"
 trap 'kill $servers 2>/dev/null; rm -rf "$work"' EXIT
 sleep 2
 log="$work/xunit.log"
-xvfb-run -a mono "$runner" */tests/bin/Debug/net48/*.Tests.dll -noshadow -parallel none 2>&1 | tee "$log"
+# One runner process per test assembly: the native SQLite library does not take a second AppDomain.
+# An assembly whose runner ends without its summary counts as one failure.
+crashed=0
+for tests in */tests/bin/Debug/net48/*.Tests.dll; do
+  xvfb-run -a mono "$runner" "$tests" -noshadow -parallel none 2>&1 | tee -a "$log"
+  grep -qE "$(basename "$tests" .dll) +Total:" "$log" || crashed=$((crashed + 1))
+done
 read -r total failed < <(grep -oE 'Total: +[0-9]+, Errors: +[0-9]+, Failed: +[0-9]+, Skipped: +[0-9]+' "$log" |
   awk -F'[^0-9]+' '{t += $2; f += $3 + $4; s += $5} END {print t - s, f}')
-[ -n "${total:-}" ] || { echo "0 passed, 1 failed"; exit 1; }
-echo "$((total - failed)) passed, $failed failed"
+[ -n "${total:-}" ] && [ -n "${failed:-}" ] || { echo "0 passed, 1 failed"; exit 1; }
+failed=$((failed + crashed))
+echo "$((total - failed + crashed)) passed, $failed failed"
 [ "$failed" -eq 0 ]
