@@ -99,9 +99,9 @@ Public Class clsScheduleTask
             End If
 
             WriteErrorLogFile("3")
-            ' The task runs this assembly by default. strSchedularFilePath replaces it only when
+            ' The task runs the program by default. strSchedularFilePath replaces it only when
             ' it is non-empty and the file exists.
-            objAction = New Microsoft.Win32.TaskScheduler.ExecAction(Reflection.Assembly.GetExecutingAssembly.Location)
+            objAction = New Microsoft.Win32.TaskScheduler.ExecAction(Reflection.Assembly.GetEntryAssembly.Location)
             If strSchedularFilePath <> String.Empty Then
                 If System.IO.File.Exists(strSchedularFilePath) Then
                     objAction = New Microsoft.Win32.TaskScheduler.ExecAction(strSchedularFilePath)
@@ -344,11 +344,11 @@ Public Class CopySection
                                         strQuery = strReportTables_Controls_Tags_InsertQuery & Environment.NewLine & GetValueClause(strReportTables_Controls_Tags_InsertQuery, dtReport_Control_Tags.Rows(c), lngNewReportId, intControlId)
                                         intControlTagId = InsertSQLLiteRecordQuery(strQuery, strConfigDBName, True)
                                         If intControlTagId > 0 Then
-                                            strQuery = "SELECT * FROM Reports_Tables_Cells_Controls_Tags_Graph WHERE ControlId='" & dtReport_Control_Tags.Rows(c)("ControlTagId") & "' AND ReportId=" & lngOldReportId & ""
+                                            strQuery = "SELECT * FROM Reports_Tables_Cells_Controls_Tags_Graph WHERE ControlTagId='" & dtReport_Control_Tags.Rows(c)("ControlTagId") & "' AND ReportId=" & lngOldReportId & ""
                                             dtReport_ControlGraph = GetSQLiteDataTable(strQuery, strConfigDBName, True, Nothing)
                                             For d = 0 To dtReport_ControlGraph.Rows.Count - 1
                                                 If strReportTables_Controls_Graph_InsertQuery Is Nothing Then strReportTables_Controls_Graph_InsertQuery = GetInsertQuery("Reports_Tables_Cells_Controls_Tags_Graph")
-                                                strQuery = strReportTables_Controls_Graph_InsertQuery & Environment.NewLine & GetValueClause(strReportTables_Controls_Graph_InsertQuery, dtReport_ControlGraph.Rows(d), lngNewReportId, intControlId)
+                                                strQuery = strReportTables_Controls_Graph_InsertQuery & Environment.NewLine & GetValueClause(strReportTables_Controls_Graph_InsertQuery, dtReport_ControlGraph.Rows(d), lngNewReportId, intControlTagId)
                                                 intControlGraphId = InsertSQLLiteRecordQuery(strQuery, strConfigDBName, True)
                                             Next
 
@@ -401,10 +401,11 @@ Public Class CopySection
             strValueQuery = "VALUES ("
             For e = 0 To strSplitTexts.Length - 1
                 ' The test is by substring, and ReportId is checked first. Any column whose name
-                ' contains "ReportId" gets the new report id.
+                ' contains "ReportId" gets the new report id, and a parent key column (TableId,
+                ' CellId, ControlId, ControlTagId) the new id of the copied parent.
                 If strSplitTexts(e).Contains("ReportId") Then
                     strValueQuery &= lngNewReportId & ","
-                ElseIf strSplitTexts(e).Contains("TableId") Or strSplitTexts(e).Contains("CellId") Or strSplitTexts(e).Contains("ControlId") Then
+                ElseIf strSplitTexts(e).Contains("TableId") Or strSplitTexts(e).Contains("CellId") Or strSplitTexts(e).Contains("ControlId") Or strSplitTexts(e).Contains("ControlTagId") Then
                     strValueQuery &= lngParentFieldId & ","
                 Else
                     ' All other values are written as quoted text with single quotes doubled. For

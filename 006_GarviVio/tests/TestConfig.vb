@@ -12,7 +12,7 @@ Public Module TestConfig
         strDBPath = strFolder & Path.DirectorySeparatorChar
         strConfigDBName = "Config.db"
         strDBPassword = String.Empty
-        UpdateSQLLiteTabelQuery(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ConfigDatabase.sql")), strConfigDBName, False)
+        UpdateSQLLiteTabelQuery(File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(TestConfig).Assembly.Location), "ConfigDatabase.sql")), strConfigDBName, False)
         Return strFolder
     End Function
 

@@ -303,11 +303,16 @@ Namespace Microsoft.Win32.TaskScheduler
             End Get
         End Property
 
+        ''' <summary>
+        ''' The file of the task, whose name is matched ignoring case as the service does.
+        ''' </summary>
         Private Function TaskFile(ByVal strName As String) As String
-            Return IO.Path.Combine(FolderPath, Uri.EscapeDataString(strName) & ".xml")
+            Dim strFile As String = IO.Path.Combine(FolderPath, Uri.EscapeDataString(strName) & ".xml")
+            Return If(Directory.GetFiles(FolderPath, "*.xml").FirstOrDefault(Function(f) String.Equals(f, strFile, StringComparison.OrdinalIgnoreCase)), strFile)
         End Function
 
         Public Function RegisterTaskDefinition(ByVal strName As String, ByVal objDefinition As TaskDefinition) As Task
+            If File.Exists(TaskFile(strName)) Then File.Delete(TaskFile(strName))
             objDefinition.ToXml(strName).Save(TaskFile(strName))
             Return New Task(strName, objDefinition)
         End Function
@@ -339,10 +344,10 @@ Namespace Microsoft.Win32.TaskScheduler
         End Function
 
         ''' <summary>
-        ''' The task of that name, or Nothing.
+        ''' The task of that name (ignoring case), or Nothing.
         ''' </summary>
         Public Function GetTask(ByVal strName As String) As Task
-            Return RootFolder.GetTasks().FirstOrDefault(Function(t) t.Name = strName)
+            Return RootFolder.GetTasks().FirstOrDefault(Function(t) String.Equals(t.Name, strName, StringComparison.OrdinalIgnoreCase))
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
