@@ -152,6 +152,7 @@ Public Class TorreNia
                                         dr = Sourcedt.Select("LogDateTime>'" & Sourcedt.Rows(lngLoop)("LogDateTime") & "' AND " & strColProcess & "='1'").FirstOrDefault 'Get next timer process if exits or not in source table
                                         If dr IsNot Nothing Then 'condition to check timer process is exists or not in source table
                                             dt.ImportRow(dr)
+                                            lngLoop = Sourcedt.Rows.IndexOf(dr)
                                             dr = GetIntervalRecord(Sourcedt, strColumnName.Split("|")(0).Split(",")(1), Sourcedt.Rows.IndexOf(dr))
                                             If dr IsNot Nothing Then dt.ImportRow(dr)
                                         Else
@@ -443,13 +444,13 @@ Public Class TorreNia
                                 intLogInterval = 0
                             End Try
                         End If
-                        If strActProcess.Contains("," + dtNMActProc.Rows(lngLoop)(strColProcess).ToString) Then
+                        If ("," & strActProcess & ",").Contains("," & dtNMActProc.Rows(lngLoop)(strColProcess).ToString & ",") Then
                             ' Inside a positive run with an interval, the next kept row is the one
                             ' exactly that many seconds after the previous row, if it still has
                             ' the same state. Otherwise it is the earlier of the next state change
                             ' and the first same-state row at least one interval later. Example:
                             ' interval 10 after a 10:00:00 row keeps 10:00:10.
-                            If lngLoop > 0 AndAlso intLogInterval > 0 AndAlso strActProcess.Contains("," & dtNMActProc.Rows(lngLoop - 1)(strColProcess).ToString) Then '---Check previous File state is Idle or positive State or not
+                            If lngLoop > 0 AndAlso intLogInterval > 0 AndAlso ("," & strActProcess & ",").Contains("," & dtNMActProc.Rows(lngLoop - 1)(strColProcess).ToString & ",") Then '---Check previous File state is Idle or positive State or not
                                 If dtBeforePhaseChange IsNot Nothing Then dtBeforePhaseChange = Nothing
                                 dtBeforePhaseChange = dtNMActProc.Select(strColProcess & "='" & dtNMActProc.Rows(lngLoop)(strColProcess) & "'").CopyToDataTable
                                 drProcessRecord = GetIntervalRecord(dtNMActProc, intLogInterval, lngLoop - 1)
