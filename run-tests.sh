@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Builds every part and runs all tests under Mono; ends with one line "N passed, N failed".
-# The tests' servers run on this machine only: the SQL Server stand-in, an SMTP and an FTP server.
+# The tests' servers run on this machine only: the SQL Server stand-in, an SMTP and an FTP server,
+# an X display, and CUPS with a PDF printer (Mono prints and previews only through a CUPS printer).
 set -u
 cd "$(dirname "$0")"
 dotnet build Reporting.slnx -nologo -v q -clp:ErrorsOnly || { echo "0 passed, 1 failed"; exit 1; }
@@ -15,6 +16,13 @@ servers=$!
 servers="$servers $!"
 /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p "$FTP_PORT" -d "$FTP_ROOT" -u plant -P plant >"$work/ftp.log" 2>&1 &
 servers="$servers $!"
+Xvfb -displayfd 3 -screen 0 1280x1024x24 -nolisten tcp 3>"$work/display" >"$work/xvfb.log" 2>&1 &
+servers="$servers $!"
+while [ ! -s "$work/display" ]; do sleep 0.2; done
+export DISPLAY=:$(cat "$work/display")
+pgrep -x cupsd >/dev/null || cupsd
+lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null
+lpstat -d 2>/dev/null | grep -q PDF || lpadmin -d PDF
 trap 'kill $servers 2>/dev/null; rm -rf "$work"' EXIT
 sleep 2
 log="$work/xunit.log"
@@ -22,7 +30,7 @@ log="$work/xunit.log"
 # An assembly whose runner ends without its summary counts as one failure.
 crashed=0
 for tests in */tests/bin/Debug/net48/*.Tests.dll; do
-  xvfb-run -a mono "$runner" "$tests" -noshadow -parallel none 2>&1 | tee -a "$log"
+  mono "$runner" "$tests" -noshadow -parallel none 2>&1 | tee -a "$log"
   grep -qE "$(basename "$tests" .dll) +Total:" "$log" || crashed=$((crashed + 1))
 done
 read -r total failed < <(grep -oE 'Total: +[0-9]+, Errors: +[0-9]+, Failed: +[0-9]+, Skipped: +[0-9]+' "$log" |

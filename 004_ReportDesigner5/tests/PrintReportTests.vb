@@ -1,0 +1,121 @@
+Imports System.Drawing.Printing
+Imports System.Reflection
+Imports Xunit
+
+''' <summary>
+''' PrintReport over a grouped design, printed through a preview controller (a CUPS printer must
+''' be installed), its lines and page count read back from the instance.
+''' </summary>
+Public Class PrintReportTests
+    Private ReadOnly intStarts As New List(Of Integer)
+    Private ReadOnly intEnds As New List(Of Integer)
+
+    ''' <summary>
+    ''' Report header, page header, group header on Area, detail sorted by Tag (white, then
+    ''' AliceBlue every second row), group footer, page footer, report footer; 12 rows in 3 areas.
+    ''' </summary>
+    Private Shared Function Design(Optional ByVal intRows As Integer = 12) As Report
+        Dim dtData As New DataTable
+        dtData.Columns.Add("Area", GetType(String))
+        dtData.Columns.Add("Tag", GetType(String))
+        dtData.Columns.Add("Value", GetType(Double))
+        For intRow As Integer = 1 To intRows
+            dtData.Rows.Add({"Utilities", "Boiler", "Packing"}(intRow Mod 3), "TAG" & (100 - intRow).ToString("00"), intRow)
+        Next
+        Dim objReport As New Report With {.DataSource = dtData, .h = 1000, .w = 700}
+        For Each objSection In {New Section With {.h = 30}, New Section With {.SectionType = SecType.Footer, .h = 40},
+                                New Section With {.GrpOn = "Area", .SortOn = "Area", .h = 25},
+                                New Section With {.SectionType = SecType.Detail, .SortOn = "Tag", .h = 20, .BC_color = New OneColorFill With {.clor1 = Color.White}, .ABC_color = New OneColorFill With {.clor1 = Color.AliceBlue}},
+                                New Section With {.h = 10}, New Section With {.SectionType = SecType.Footer, .h = 40}, New Section With {.h = 30}}
+            objReport.sections.Add(objSection)
+        Next
+        Return objReport
+    End Function
+
+    Private Shared Function Field(Of T)(ByVal objPrint As PrintReport, ByVal strName As String) As T
+        Return CType(GetType(PrintReport).GetField(strName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(objPrint), T)
+    End Function
+
+    ''' <summary>
+    ''' Prints the design as Print(False) does, into page images.
+    ''' </summary>
+    Private Function Render(ByVal objReport As Report, ByRef objPrint As PrintReport) As PreviewPageInfo()
+        objPrint = New PrintReport(Nothing, objReport)
+        AddHandler objPrint.StartPrint, Sub(ByRef g As Graphics, e As PrintPageEventArgs, intPage As Integer) intStarts.Add(intPage)
+        AddHandler objPrint.EndPrint, Sub(ByRef g As Graphics, e As PrintPageEventArgs, intPage As Integer) intEnds.Add(intPage)
+        Dim objController As New PreviewPrintController
+        Field(Of PrintDocument)(objPrint, "PrintDocument1").PrintController = objController
+        objPrint.Print(False)
+        Return objController.GetPreviewPageInfo
+    End Function
+
+    Private Shared Function Lines(ByVal objPrint As PrintReport) As String()
+        Return Field(Of List(Of LineData))(objPrint, "LineList").Select(Function(l) CStr(l.SecID & If(l.NullSection, "-", ":" & If(l.DT.Rows.Count = 1, l.DT.Rows(0)(1), l.DT.Rows.Count)))).ToArray
+    End Function
+
+    <Fact>
+    Public Sub AGroupedReportPrintsItsGroupsInOrderWithAlternatingDetailRows()
+        Dim objPrint As PrintReport = Nothing
+        Dim objPages() As PreviewPageInfo = Render(Design(), objPrint)
+        Assert.Equal({"0:12", "2:4", "3:TAG90", "3:TAG93", "3:TAG96", "3:TAG99", "4:4", "2:4", "3:TAG89", "3:TAG92", "3:TAG95", "3:TAG98", "4:4",
+                      "2:4", "3:TAG88", "3:TAG91", "3:TAG94", "3:TAG97", "4:4", "6:12"}, Lines(objPrint))
+        Assert.Equal({"Boiler", "Packing", "Utilities"}, Field(Of List(Of LineData))(objPrint, "LineList").Where(Function(l) l.SecID = 2).Select(Function(l) l.DT.Rows(0)("Area").ToString))
+        Assert.Single(objPages)
+        Assert.Equal({1}, intStarts)
+        Assert.Equal({1}, intEnds)
+        Dim bmpPage As Bitmap = CType(objPages(0).Image, Bitmap)
+        Dim objColors As New HashSet(Of Integer)
+        For intY As Integer = 0 To bmpPage.Height - 1 Step 2
+            objColors.Add(bmpPage.GetPixel(bmpPage.Width \ 2, intY).ToArgb)
+        Next
+        Assert.Contains(Color.AliceBlue.ToArgb, objColors)
+    End Sub
+
+    <Fact>
+    Public Sub PagesHoldWhatFitsBetweenTheHeaderAndFooterOfEveryPage()
+        Dim objPrint As PrintReport = Nothing
+        Dim objPages() As PreviewPageInfo = Render(Design(120), objPrint)
+        Dim intPageHeight As Integer = Field(Of Rectangle)(objPrint, "_PageBound").Height
+        Dim objReport As Report = Field(Of Report)(objPrint, "rpt")
+        ' A page holds lines between the top margin plus page header and the bottom margin plus
+        ' page footer: 30 + 3 * (25 + 40 * 20 + 10) + 30 = 2565 of them for 120 rows in 3 groups.
+        Dim intRoom As Integer = intPageHeight - objReport.Margin.Top - objReport.Margin.Bottom - 80
+        Assert.InRange(objPages.Length, CInt(Math.Ceiling(2565 / intRoom)), CInt(Math.Ceiling(2565 / intRoom)) + 1)
+        Assert.Equal(objPages.Length, Field(Of Integer)(objPrint, "Pages"))
+        ' StartPrint comes on every page, EndPrint once a copy is finished.
+        Assert.Equal(Enumerable.Range(1, objPages.Length), intStarts)
+        Assert.Equal({objPages.Length}, intEnds)
+    End Sub
+
+    <Fact>
+    Public Sub FillDetailAddsBlankRowsUntilTheFootersSitAtThePageBottom()
+        Dim objReport As Report = Design()
+        objReport.sections(3).Fill_detail = True
+        Dim objPrint As PrintReport = Nothing
+        Render(objReport, objPrint)
+        Dim strLines() As String = Lines(objPrint)
+        Assert.True(strLines.Count(Function(l) l = "3-") > 10)
+        Assert.Equal("3-", strLines(strLines.Length - 3))
+        Assert.Equal({"4:4", "6:12"}, strLines.Skip(strLines.Length - 2))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsShareALineAndCopiesFollowOnNewPagesOrStacked()
+        Dim objReport As Report = Design(120)
+        Dim objPrint As PrintReport = Nothing
+        Dim intOnePage As Integer = Render(objReport, objPrint).Length
+        objReport.Cols = 2
+        intEnds.Clear()
+        Assert.True(Render(objReport, objPrint).Length < intOnePage)
+        objReport = Design()
+        objReport.Copies = 2
+        intStarts.Clear()
+        Assert.Equal(2, Render(objReport, objPrint).Length)
+        Assert.Equal({1, 2}, intStarts)
+        objReport.CopyStyle = Report.CopyMode.SamePage
+        objReport.h = 580
+        intStarts.Clear()
+        Assert.Single(Render(objReport, objPrint))
+        Assert.Equal({1, 2}, intStarts)
+    End Sub
+End Class
