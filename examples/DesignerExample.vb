@@ -3,10 +3,10 @@ Imports ReportDesigner5
 
 Partial Module Program
     ''' <summary>
-    ''' Barcode images saved to the folder, then a grouped report previewed in two copies, then a
-    ''' grid whose rows can be dragged by their headers.
+    ''' Barcode images saved to the folder, then a grouped report previewed in two copies (or sent
+    ''' to the printer named after "designer"), then a grid whose rows can be dragged by their headers.
     ''' </summary>
-    Private Sub Designer(ByVal strFolder As String)
+    Private Sub Designer(ByVal strFolder As String, ByVal strPrinter As String)
         For Each objCode In {New With {.Name = "code39", .Image = New Barcodes.Code39().Generate("AB")},
                              New With {.Name = "code128", .Image = New Barcodes.Code128().Generate("AB")},
                              New With {.Name = "ean13", .Image = New Barcodes.EAN13().Generate("400638133393")}}
@@ -32,7 +32,7 @@ Partial Module Program
         Next
         Dim objPrint As New PrintReport(Nothing, objReport)
         AddHandler objPrint.EndPrint, Sub(ByRef g As Graphics, e As Printing.PrintPageEventArgs, intPage As Integer) Console.WriteLine("printed page " & intPage)
-        objPrint.Print(True)
+        objPrint.Print(strPrinter = String.Empty, strPrinter)
         Dim objGrid As New BetterDataGridView With {.Dock = DockStyle.Fill, .AllowUserToOrderRows = True, .AllowDrop = True, .DataSource = Nothing}
         objGrid.Columns.Add("Tag", "Tag")
         For Each dr As DataRow In dtData.Rows

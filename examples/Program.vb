@@ -10,8 +10,8 @@ Partial Module Program
             Case "historian" : Historian(strFolder)
             Case "dranolor" : DranoLorExample(strFolder)
             Case "torrenia" : TorreNiaExample()
-            Case "designer" : Designer(strFolder)
-            Case Else : Console.WriteLine("usage: Examples.exe historian|dranolor|torrenia|designer")
+            Case "designer" : Designer(strFolder, If(args.Length > 1, args(1), String.Empty))
+            Case Else : Console.WriteLine("usage: Examples.exe historian|dranolor|torrenia|designer [printer]")
         End Select
     End Sub
 
