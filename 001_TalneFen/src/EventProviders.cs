@@ -1,6 +1,8 @@
 namespace TalneFen
 {
+    using System.Collections;
     using System.Runtime.InteropServices;
+    using System.Runtime.InteropServices.ComTypes;
 
     /// <summary>
     /// The other half of the event providers: the events forward to the add_ and remove_ methods,
@@ -18,23 +20,7 @@ namespace TalneFen
         public void Finalize()
 #pragma warning restore CS0465
         {
-            lock (this)
-            {
-                try
-                {
-                    if (m_ConnectionPoint != null)
-                    {
-                        foreach (DIOPCGroupEvent_SinkHelper helper in m_aEventSinkHelpers)
-                        {
-                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
-                        }
-                        Marshal.ReleaseComObject(m_ConnectionPoint);
-                    }
-                }
-                catch (System.Exception)
-                {
-                }
-            }
+            EventProviders.Release(this, m_ConnectionPoint, m_aEventSinkHelpers, sink => ((DIOPCGroupEvent_SinkHelper)sink).m_dwCookie);
         }
     }
 
@@ -46,23 +32,7 @@ namespace TalneFen
         public void Finalize()
 #pragma warning restore CS0465
         {
-            lock (this)
-            {
-                try
-                {
-                    if (m_ConnectionPoint != null)
-                    {
-                        foreach (DIOPCGroupsEvent_SinkHelper helper in m_aEventSinkHelpers)
-                        {
-                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
-                        }
-                        Marshal.ReleaseComObject(m_ConnectionPoint);
-                    }
-                }
-                catch (System.Exception)
-                {
-                }
-            }
+            EventProviders.Release(this, m_ConnectionPoint, m_aEventSinkHelpers, sink => ((DIOPCGroupsEvent_SinkHelper)sink).m_dwCookie);
         }
     }
 
@@ -74,17 +44,29 @@ namespace TalneFen
         public void Finalize()
 #pragma warning restore CS0465
         {
-            lock (this)
+            EventProviders.Release(this, m_ConnectionPoint, m_aEventSinkHelpers, sink => ((DIOPCServerEvent_SinkHelper)sink).m_dwCookie);
+        }
+    }
+
+    internal static class EventProviders
+    {
+        /// <summary>
+        /// Under the provider's lock, unadvises each sink's cookie and releases the connection
+        /// point, if there is one; a failure is ignored, as the object is being given up.
+        /// </summary>
+        internal static void Release(object provider, IConnectionPoint connectionPoint, ArrayList sinks, System.Func<object, int> cookie)
+        {
+            lock (provider)
             {
                 try
                 {
-                    if (m_ConnectionPoint != null)
+                    if (connectionPoint != null)
                     {
-                        foreach (DIOPCServerEvent_SinkHelper helper in m_aEventSinkHelpers)
+                        foreach (object sink in sinks)
                         {
-                            m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                            connectionPoint.Unadvise(cookie(sink));
                         }
-                        Marshal.ReleaseComObject(m_ConnectionPoint);
+                        Marshal.ReleaseComObject(connectionPoint);
                     }
                 }
                 catch (System.Exception)
