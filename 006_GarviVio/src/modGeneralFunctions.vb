@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.IO
-Imports System.Xml.Linq
 
 ''' <summary>
 ''' Date and time texts, the log files and small text helpers shared by every part.

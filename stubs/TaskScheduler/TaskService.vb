@@ -1,7 +1,6 @@
 ' Stand-in for the Windows Task Scheduler service behind Microsoft.Win32.TaskScheduler: the members the program calls, with each registered task kept as an XML file in a folder.
 Imports System.IO
 Imports System.Text.RegularExpressions
-Imports System.Xml.Linq
 
 Namespace Microsoft.Win32.TaskScheduler
     <Flags> Public Enum DaysOfTheWeek As Short
