@@ -21,6 +21,7 @@ servers="$servers $!"
 for _ in $(seq 50); do [ -s "$work/display" ] && break; sleep 0.2; done
 export DISPLAY=:$(cat "$work/display")
 pgrep -x cupsd >/dev/null || cupsd
+for _ in $(seq 20); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.5; done
 lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null
 lpstat -d 2>/dev/null | grep -q PDF || lpadmin -d PDF
 trap 'kill $servers 2>/dev/null; rm -rf "$work"' EXIT
