@@ -33,7 +33,7 @@ Public Class clsCreateReport
             For intTable As Integer = 0 To drTables.Length - 1
                 strProgress = "CREATING TABLE " & (intTable + 1) & " OF " & drTables.Length
                 UpdateProgressBar(intTable, drTables.Length, objBackgroundWorker)
-                Dim objItextSharp As New clsiTextSharpClass(lngReportId, "DS", objWriter, objDocument, strDisplayFormat, objBackgroundWorker, TableDataTable(drTables(intTable)("TableId"), "Formula"), Nothing)
+                Dim objItextSharp As New clsiTextSharpClass(lngReportId, "DS", objWriter, objDocument, strDisplayFormat, objBackgroundWorker, Nothing, Nothing)
                 objTables.Add(objItextSharp.CreateTable(intTable, TableDataTable(drTables(intTable)("TableId"), drTables(intTable)("TableType") & "")))
                 objDocument.Add(objTables.Last)
             Next

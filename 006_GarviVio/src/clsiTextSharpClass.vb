@@ -11,24 +11,20 @@ Public Class clsiTextSharpClass
     Private ReadOnly lngReportId As Long
     Private ReadOnly strReportSection As String
     Private ReadOnly objWriter As PdfWriter
-    Private ReadOnly objDocument As Document
-    Private ReadOnly strDisplayFormat As String
-    Private ReadOnly objBackgroundWorker As BackgroundWorker
-    Private ReadOnly objFormulaDataTable As DataTable
     Private ReadOnly objPageNoTemplate As PdfTemplate
     ''' <summary>
     ''' The width of the table built last, as a percentage of the page's content width.
     ''' </summary>
     Public dblTableCelllWidth As Single = 100
 
+    ''' <summary>
+    ''' The document, display format, worker and formula table are taken as the callers pass them;
+    ''' the tables are laid out from the writer, the report's tables and the page-count template.
+    ''' </summary>
     Public Sub New(ByVal lngReportId As Long, ByVal strReportSection As String, ByVal objWriter As PdfWriter, ByVal objDocument As Document, ByVal strDisplayFormat As String, ByVal objBackgroundWorker As BackgroundWorker, ByVal objFormulaDataTable As DataTable, ByVal objPageNoTemplate As PdfTemplate)
         Me.lngReportId = lngReportId
         Me.strReportSection = strReportSection
         Me.objWriter = objWriter
-        Me.objDocument = objDocument
-        Me.strDisplayFormat = strDisplayFormat
-        Me.objBackgroundWorker = objBackgroundWorker
-        Me.objFormulaDataTable = objFormulaDataTable
         Me.objPageNoTemplate = objPageNoTemplate
     End Sub
 
