@@ -364,7 +364,7 @@ Public Class TorreNia
                             dr = drProcessRecord
                             drPhaseRecord = Nothing
                         End If
-                    ElseIf drPhaseRecord IsNot Nothing Then
+                    ElseIf drPhaseRecord IsNot Nothing AndAlso (drCommFail Is Nothing OrElse CDate(drPhaseRecord("LogDateTime")) < CDate(drCommFail("LogDateTime"))) Then
                         If DateAdd(DateInterval.Second, intLogInterval, CDate(Sourcedt.Rows(lngCurrLoop)("LogDateTime"))) < CDate(drPhaseRecord("LogDateTime")) Then
                             dr = Sourcedt.Select("LogDateTime='" & DateAdd(DateInterval.Second, intLogInterval, CDate(Sourcedt.Rows(lngCurrLoop)("LogDateTime"))) & "'").FirstOrDefault
                             drProcessRecord = Nothing
@@ -373,6 +373,16 @@ Public Class TorreNia
                             dr = drPhaseRecord
                             drProcessRecord = Nothing
                         End If
+                        drCommFail = Nothing
+                    ElseIf drCommFail IsNot Nothing Then
+                        If DateAdd(DateInterval.Second, intLogInterval, CDate(Sourcedt.Rows(lngCurrLoop)("LogDateTime"))) < CDate(drCommFail("LogDateTime")) Then
+                            dr = Sourcedt.Select("LogDateTime='" & DateAdd(DateInterval.Second, intLogInterval, CDate(Sourcedt.Rows(lngCurrLoop)("LogDateTime"))) & "'").FirstOrDefault
+                            drCommFail = Nothing
+                        Else
+                            dr = drCommFail
+                        End If
+                        drProcessRecord = Nothing
+                        drPhaseRecord = Nothing
                     Else
                         dr = Sourcedt.Select("LogDateTime='" & DateAdd(DateInterval.Second, intLogInterval, CDate(Sourcedt.Rows(lngCurrLoop)("LogDateTime"))) & "'").FirstOrDefault
                         drProcessRecord = Nothing
@@ -434,16 +444,14 @@ Public Class TorreNia
                     intLogInterval = 0
                     strProcess = strColumnName.Split("@")(1).Split(",")
                     For lngLoop = 0 To dtNMActProc.Rows.Count - 1
-                        ' The interval is looked up only when the state changes. States outside
-                        ' the positive list get 0.
-                        If lngLoop = 0 OrElse dtNMActProc.Rows(lngLoop)(strColProcess).ToString <> dtNMActProc.Rows(lngLoop - 1)(strColProcess).ToString Then
-                            Try
-                                intStateID = Array.IndexOf(strActProcess.Split(","), dtNMActProc.Rows(lngLoop)(strColProcess).ToString)
-                                intLogInterval = strProcess(intStateID).Split("#")(1)
-                            Catch ex As Exception
-                                intLogInterval = 0
-                            End Try
-                        End If
+                        ' The interval is that of the row's own state. States outside the
+                        ' positive list get 0.
+                        Try
+                            intStateID = Array.IndexOf(strActProcess.Split(","), dtNMActProc.Rows(lngLoop)(strColProcess).ToString)
+                            intLogInterval = strProcess(intStateID).Split("#")(1)
+                        Catch ex As Exception
+                            intLogInterval = 0
+                        End Try
                         If ("," & strActProcess & ",").Contains("," & dtNMActProc.Rows(lngLoop)(strColProcess).ToString & ",") Then
                             ' Inside a positive run with an interval, the next kept row is the one
                             ' exactly that many seconds after the previous row, if it still has

@@ -13,6 +13,10 @@ Partial Public Class ReportTableTests
         Dim dtProcess As DataTable = TorreNia.GetProcessTable(dtLog, "Proc,5|Phase,-1,1|Comm", 60)
         Assert.Equal({"2:1|P1|0", "7:1|P1|0", "8:1|P2|0", "9:1|P2|0", "10:1|P2|1", "12:1|P2|0", "13:0|P2|0", "16:1|P2|0"}, Rows(dtProcess))
         Assert.Equal({"LogDateTime", "[Proc]", "[Phase]", "[Comm]"}, dtProcess.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        ' A communication failure with no process change ahead takes its turn by time after the
+        ' phase change and the regular rows: Phase B from 25 s, Comm 1 from 40 to 42 s.
+        dtLog = LogTable({"Proc", "Phase", "Comm"}, Enumerable.Range(0, 61).Select(Function(s) "1|" & If(s < 25, "A", "B") & "|" & If(s >= 40 AndAlso s <= 42, "1", "0")).ToArray)
+        Assert.Equal({"10", "20", "24", "25", "26", "36", "40", "43", "53"}, Rows(TorreNia.GetProcessTable(dtLog, "Proc,3|Phase,-1,1|Comm", 10)).Select(Function(r) r.Split(":"c)(0)))
     End Sub
 
     <Fact>
@@ -37,6 +41,9 @@ Partial Public Class ReportTableTests
         Dim dtLog As DataTable = LogTable({"Mode"}, strStates.Select(Function(c) c.ToString).ToArray)
         Assert.Equal({"1:1", "11:1", "21:1", "26:5", "28:2", "29:2", "30:2"}, Rows(TorreNia.GetRMGProcessTable(dtLog, "Mode@1#10,2#0@0,9", 60)))
         Assert.Empty(Rows(TorreNia.GetRMGProcessTable(LogTable({"Mode"}, "0", "9"), "Mode@1#10,2#0@0,9", 60)))
+        ' State 2 right after state 1 is sampled at its own interval, not state 1's.
+        dtLog = LogTable({"Mode"}, "011111111222255922222".Select(Function(c) c.ToString).ToArray)
+        Assert.Equal({"1:1", "4:1", "7:1", "9:2", "10:2", "11:2", "12:2", "13:5", "16:2", "17:2", "18:2", "19:2", "20:2"}, Rows(TorreNia.GetRMGProcessTable(dtLog, "Mode@1#3,2#0@0,9", 60)))
     End Sub
 
     ''' <summary>
