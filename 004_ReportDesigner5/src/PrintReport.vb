@@ -243,9 +243,9 @@ nxt:
                 If rpt.sections(i).SectionType = SecType.Footer And rpt.sections(i).IsVisible = True Then
                     If i > (MaxID / 2) Then
                         MaxY -= rpt.sections(i).h
-                        PrintSection(g, i, StartX, MaxY, rpt, GetBrush(rpt.sections(i).BC_color, New Rectangle(StartX, MaxY, rpt.w, rpt.sections(i).h)), DT, , page, Pages)
+                        PrintSection(g, i, StartX, MaxY, rpt, GetBrush(rpt.sections(i).BC_color, New Rectangle(StartX, MaxY, rpt.w, rpt.sections(i).h)), DT, , page - copy * Pages, Pages)
                     Else
-                        PrintSection(g, i, StartX, StartY, rpt, GetBrush(rpt.sections(i).BC_color, New Rectangle(StartX, StartY, rpt.w, rpt.sections(i).h)), DT, , page, Pages)
+                        PrintSection(g, i, StartX, StartY, rpt, GetBrush(rpt.sections(i).BC_color, New Rectangle(StartX, StartY, rpt.w, rpt.sections(i).h)), DT, , page - copy * Pages, Pages)
                         StartY += rpt.sections(i).h
                     End If
                 End If
@@ -257,7 +257,7 @@ nxt:
                     ' The detail section's _autoheight flag decides for every line whether its
                     ' height is measured by PrintSectionH or taken from its section.
                     If rpt.sections(i)._autoheight Then
-                        LineList(j).h = PrintSectionH(g, LineList(j).SecID, , , rpt, LineList(j).DT, , page, Pages, LineList(j).NullSection)
+                        LineList(j).h = PrintSectionH(g, LineList(j).SecID, , , rpt, LineList(j).DT, , page - copy * Pages, Pages, LineList(j).NullSection)
 
                     Else
                         LineList(j).h = rpt.sections(LineList(j).SecID).h
@@ -391,7 +391,7 @@ nxt:
                             End If
                         End If
                         If rpt.sections(line.SecID).h > 0 Then
-                            PrintSection(g, line.SecID, StartX, StartY, rpt, br, line.DT, , page, Pages, rpt.sections(line.SecID).vshade, TH, line.NullSection)
+                            PrintSection(g, line.SecID, StartX, StartY, rpt, br, line.DT, , page - copy * Pages, Pages, rpt.sections(line.SecID).vshade, TH, line.NullSection)
                             ' Detail rows are laid across rpt.Cols columns of width rpt.w, and
                             ' StartY advances only when a row of columns is complete or a
                             ' non-detail line appears. With Cols 3, rows one and two shift right,

@@ -53,6 +53,13 @@ Public Class PrintReportTests
         Return Field(Of List(Of LineData))(objPrint, "LineList").Select(Function(l) CStr(l.SecID & If(l.NullSection, "-", ":" & If(l.DT.Rows.Count = 1, l.DT.Rows(0)(1), l.DT.Rows.Count)))).ToArray
     End Function
 
+    Private Shared Function PngBytes(ByVal objPage As PreviewPageInfo) As Byte()
+        Using objStream As New IO.MemoryStream
+            objPage.Image.Save(objStream, Imaging.ImageFormat.Png)
+            Return objStream.ToArray
+        End Using
+    End Function
+
     <Fact>
     Public Sub AGroupedReportPrintsItsGroupsInOrderWithAlternatingDetailRows()
         Dim objPrint As PrintReport = Nothing
@@ -110,8 +117,11 @@ Public Class PrintReportTests
         objReport = Design()
         objReport.Copies = 2
         intStarts.Clear()
-        Assert.Equal(2, Render(objReport, objPrint).Length)
+        Dim objCopies() As PreviewPageInfo = Render(objReport, objPrint)
+        Assert.Equal(2, objCopies.Length)
         Assert.Equal({1, 2}, intStarts)
+        ' Both copies read "Page 1 of 1" on their page bands, so their pages are drawn alike.
+        Assert.Equal(PngBytes(objCopies(0)), PngBytes(objCopies(1)))
         objReport.CopyStyle = Report.CopyMode.SamePage
         objReport.h = 580
         intStarts.Clear()
