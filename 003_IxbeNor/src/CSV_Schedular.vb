@@ -76,6 +76,7 @@ Public NotInheritable Class CSV_Schedular
                 End If
                 objFiles = IO.Directory.GetFiles(MySource_Config_Files_DataTable.Rows(i)("FilePath"))
             End If
+            Array.Sort(objFiles, StringComparer.OrdinalIgnoreCase)
             For Each file As String In objFiles
                 If MySource_Config_Files_DataTable.Rows(i)("FTP_URL").ToString = String.Empty Then
                     Try

@@ -77,6 +77,7 @@ Public Class CSV_Schedular_Selretec
                 End If
                 objFiles = IO.Directory.GetFiles(MySource_Config_Files_DataTable.Rows(intFiledIndex)("FilePath"))
             End If
+            Array.Sort(objFiles, StringComparer.OrdinalIgnoreCase)
             For Each st As String In objFiles
                 If MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() = String.Empty Then
                     Try

@@ -42,6 +42,25 @@ Public Class CsvImportTests
         Assert.Equal(3, Imported.Length)
     End Sub
 
+    ''' <summary>
+    ''' Twelve files named in time order, two rows each from 01:00 to 12:30: the last time stored is
+    ''' that of the last file by name, so a second run adds no row.
+    ''' </summary>
+    <Theory>
+    <InlineData(2, "LogDateTime TEXT, Temp TEXT", "LogDateTime", "LogDateTime,Temp", " ")>
+    <InlineData(4, "Date TEXT, Time TEXT, Temp TEXT", "Date", "Date,Time,Temp", ",")>
+    Public Sub FilesAreReadInNameOrder(ByVal intType As Integer, ByVal strColumns As String, ByVal strDateTimeCol As String, ByVal strHeader As String, ByVal strSeparator As String)
+        Dim objProgram As ProgramRun = Program(intType, strColumns, strDateTimeCol, "C", String.Empty)
+        For intFile As Integer = 1 To 12
+            File.WriteAllText(Path.Combine(strInput, "log_" & intFile.ToString("00") & ".csv"), strHeader & vbLf & "2026-12-14" & strSeparator & intFile.ToString("00") & ":00:00,1" & vbLf & "2026-12-14" & strSeparator & intFile.ToString("00") & ":30:00,2" & vbLf)
+        Next
+        Assert.True(objProgram.Run("1"))
+        Assert.Equal(24, Imported.Length)
+        Assert.Equal("2026-12-14 12:30:00", objProgram.ConfigValue("SELECT LastDataLogDateTime FROM Source_Config_Files"))
+        Assert.True(objProgram.Run("1"))
+        Assert.Equal(24, Imported.Length)
+    End Sub
+
     <Fact>
     Public Sub FilesAreMovedOrFetchedByFtp()
         Dim objProgram As ProgramRun = Program(2, "LogDateTime TEXT, Temp TEXT", "LogDateTime", "M", String.Empty)
