@@ -90,11 +90,11 @@ Public NotInheritable Class Report_Schedule
         Reports_Schedule_DT = GetSQLiteDataTable("Select * from Reports_Schedule Where ScheduleId=" & Val(strArguments(0)), strConfigDBName, False)
         If Reports_Schedule_DT Is Nothing Then
             UpdateScheduleLog("UNABLE TO GET SCHEDULE DETAILS FOR ID:- " & strArgumentsParameter, "Schedule")
-            Exit Sub
+            End
         End If
         If Reports_Schedule_DT.Rows.Count = 0 Then
             UpdateScheduleLog("SCHEDULE DATA NOT CONFIGURED FOR ID:- " & strArgumentsParameter, "Schedule")
-            Exit Sub
+            End
         End If
         ' Evaluation licence "NL": more than 7 calendar-day boundaries after CreateDate, the
         ' scheduled task named after ScheduleName is deleted and the process ends.

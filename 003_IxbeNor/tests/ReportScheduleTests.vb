@@ -78,6 +78,12 @@ Public Class ReportScheduleTests
     End Sub
 
     <Fact>
+    Public Sub AScheduleIdWithNoScheduleIsLoggedAndTheRunEnds()
+        Assert.True(objProgram.Run("99", 30))
+        Assert.Contains("SCHEDULE DATA NOT CONFIGURED FOR ID:- 99", objProgram.ScheduleLog)
+    End Sub
+
+    <Fact>
     Public Sub AShiftScheduleReportsEveryShiftAsAWorkbookWhenTheOutputIsNotPdf()
         objProgram.Config("INSERT INTO Shifts (ShiftName, FromTime, ToTime) VALUES ('Day', '06:00:00', '18:00:00'), ('Night', '18:00:00', '06:00:00'); UPDATE Reports SET ReportOutput = 'XLSX'")
         Schedule("D", "SH", Today.AddDays(-1), String.Empty)
