@@ -30,7 +30,7 @@ Public Class TorreNia
                         'arrange recipe in proper process
                         Sourcedt = Rename_DataTable_ColumnName(Sourcedt, "T")
                         strColumnName = "TId_" + strColumnName.Replace("[", "").Replace("]", "") 'Add "TId_" to coulmn name 
-                        Sourcedt = Sourcedt.Select(strColumnName + " IN (" + strRecId + ")", "LogDateTime").CopyToDataTable
+                        Sourcedt = New DataView(Sourcedt, strColumnName + " IN (" + strRecId + ")", "LogDateTime", DataViewRowState.CurrentRows).ToTable
                         Sourcedt = Rename_DataTable_ColumnName(Sourcedt, "A")
                         Sourcedt.AcceptChanges()
                         strColumnName = strColumnName.Replace("TId_", "[") + "]" 'remove TId_ From the column name

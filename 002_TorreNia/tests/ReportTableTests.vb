@@ -32,6 +32,9 @@ Partial Public Class ReportTableTests
         Dim dtLog As DataTable = LogTable({"Recipe"}, "A", "A", "A", "B", "B", "B", "C", "C")
         Assert.Equal({"2:A", "5:B"}, Rows(TorreNia.GetRecipeRecords(dtLog.Copy, "[Recipe]", "2")))
         Assert.Equal({"2:A"}, Rows(TorreNia.GetRecipeRecords(dtLog.Copy, "[Recipe]", "2|'A','C'")))
+        Dim dtNone As DataTable = TorreNia.GetRecipeRecords(dtLog.Copy, "[Recipe]", "2|'D'")
+        Assert.Empty(Rows(dtNone))
+        Assert.Equal("[Recipe]", dtNone.Columns(1).ColumnName)
         Assert.Empty(Rows(TorreNia.GetRecipeRecords(dtLog.Copy, "[Recipe]", "9")))
         Assert.Null(TorreNia.GetRecipeRecords(dtLog.Clone, "[Recipe]", "2"))
     End Sub
