@@ -102,6 +102,11 @@ Public Class Barcodes
                 End Try
             Next
 
+            grPicture.Dispose()
+            graph.Dispose()
+            font.Dispose()
+            brush.Dispose()
+            stringFormat.Dispose()
             ' The bitmap is never cleared, so the gaps between bars keep the new bitmap's initial
             ' pixels.
             Return bmpImage
@@ -169,7 +174,7 @@ Public Class Barcodes
             bitsCode.Add("11010001110")
             bitsCode.Add("11000101110")
             bitsCode.Add("11011101000")
-            bitsCode.Add("11011100011")
+            bitsCode.Add("11011100010")
             bitsCode.Add("11011101110")
             bitsCode.Add("11101011000")
             bitsCode.Add("11101000110")
@@ -314,6 +319,11 @@ Public Class Barcodes
                 Catch
                 End Try
             Next
+            grPicture.Dispose()
+            graph.Dispose()
+            font.Dispose()
+            brush.Dispose()
+            stringFormat.Dispose()
 
             Return bmpImage
 
@@ -354,8 +364,8 @@ Public Class Barcodes
             While Code.Length < 12
                 Code = "0" & Code
             End While
-            ' Turning "." and "," into "_" makes decimal-looking text fail IsNumeric.
-            If Code.Length <> 12 Or Not IsNumeric(Code.Replace(".", "_").Replace(",", "_")) Then
+            ' Only the digits 0 to 9 pass: no sign, space, separator or exponent.
+            If Code.Length <> 12 Or Not Long.TryParse(Code, Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, 0) Then
 
 
                 Dim codebmp As New Bitmap(1100, 500)
@@ -366,7 +376,11 @@ Public Class Barcodes
                 Dim sf3 As New StringFormat()
                 sf3.Alignment = StringAlignment.Center
                 sf3.LineAlignment = StringAlignment.Center
-                codegraph.DrawString("Code must be of 12 digits", New Font("Arial", 24), Brushes.Red, New System.Drawing.Rectangle(0, 0, 1100, 500), sf3)
+                Using fntMessage As New Font("Arial", 24)
+                    codegraph.DrawString("Code must be of 12 digits", fntMessage, Brushes.Red, New System.Drawing.Rectangle(0, 0, 1100, 500), sf3)
+                End Using
+                sf3.Dispose()
+                codegraph.Dispose()
                 Return codebmp
 
             End If
@@ -450,6 +464,8 @@ Public Class Barcodes
 
             'Ecriture du Bitmap
             grfx.Flush()
+            grfx.Dispose()
+            fnt.Dispose()
 
             'On retourne l'image finale
             Return bmp

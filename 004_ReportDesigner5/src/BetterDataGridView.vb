@@ -17,6 +17,8 @@ Public Class BetterDataGridView
         End Get
         Set(ByVal value As Boolean)
             _AllowUserToOrderRows = value
+            ' Rows can only be dropped on a grid that takes drops.
+            If value Then AllowDrop = True
         End Set
     End Property
 

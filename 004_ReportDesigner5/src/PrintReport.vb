@@ -23,14 +23,13 @@ Public Class PrintReport
         PrintDocument1 = New PrintDocument
         PrintPreviewDialog1 = New PrintPreviewDialogSelectPrinter
         PrintPreviewDialog1.Document = PrintDocument1
+        AddHandler PrintDocument1.BeginPrint, AddressOf PrintDocument_BeginPrint
+        AddHandler PrintDocument1.PrintPage, AddressOf PrintDocument_PrintPage
+        AddHandler PrintDocument1.EndPrint, AddressOf PrintDocument_EndPrint
     End Sub
     Private py As Integer = 0
 
     Public Sub Print(Optional ByVal Preview As Boolean = True, Optional ByVal printername As String = "")
-        AddHandler PrintDocument1.BeginPrint, AddressOf PrintDocument_BeginPrint
-        AddHandler PrintDocument1.PrintPage, AddressOf PrintDocument_PrintPage
-        AddHandler PrintDocument1.EndPrint, AddressOf PrintDocument_EndPrint
-
         ' An empty printer name lets the user choose a printer in the preview dialog; otherwise
         ' the named printer is used.
         If printername = "" Then
@@ -112,13 +111,17 @@ Public Class PrintReport
                             ' The length test is false only for the first column, so AND joins the
                             ' second and later conditions.
                             If RowFilter.Length > 2 Then RowFilter &= " AND "
-                            Select Case LCase(t.Substring(0, 2))
+                            ' A null group value matches with IS NULL, whatever the column's type.
+                            Select Case If(IsDBNull(GrpDT.Rows(dr)(c)), "nu", LCase(t.Substring(0, 2)))
+                                Case "nu"
+                                    RowFilter &= c & " IS NULL"
                                 Case "st"
                                     ' Apostrophes are doubled so the value stays one quoted
                                     ' literal in the RowFilter expression.
                                     RowFilter &= c & "='" & GrpDT.Rows(dr)(c).ToString.Replace("'", "''") & "'"
                                 Case "da"
-                                    RowFilter &= c & "=#" & GrpDT.Rows(dr)(c).ToString & "#"
+                                    ' The filter reads dates in the invariant culture.
+                                    RowFilter &= c & "=#" & CDate(GrpDT.Rows(dr)(c)).ToString("o", Globalization.CultureInfo.InvariantCulture) & "#"
                                 Case Else
                                     RowFilter &= c & "=" & GrpDT.Rows(dr)(c).ToString & ""
                             End Select
@@ -172,8 +175,10 @@ Public Class PrintReport
         LineList.Add(lineD)
         page = 0
         Dim CPage As Integer = 0
-' This is a dry run of the layout using fixed section heights to find the page count. A line that
-' does not fit restarts the loop at nxtPage with CPage pointing at it.
+        Dim gMeasure As Graphics = Graphics.FromImage(New Bitmap(1, 1))
+        gMeasure.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
+' This is a dry run of the layout, with the line heights and columns PrintPage uses, to find the
+' page count. A line that does not fit restarts the loop at nxtPage with CPage pointing at it.
 nxtPage:
         page += 1
         Dim StartY As Integer = rpt.Margin.Top
@@ -197,18 +202,29 @@ nxtPage:
         ' below.
         i = MaxID / 2
         If rpt.sections(i).SectionType = SecType.Detail Then
+            Dim TopY As Integer = StartY
+            Dim col As Integer = 1
             For j = CPage To LineList.Count - 1
                 Dim line As LineData = LineList(j)
                 If rpt.sections(line.SecID).IsVisible = True Then
-                    If StartY + rpt.sections(line.SecID).h > MaxY Then
+                    Dim TH As Integer = rpt.sections(line.SecID).h
+                    If rpt.sections(i)._autoheight And rpt.sections(line.SecID)._autoheight Then TH = PrintSectionH(gMeasure, line.SecID, , , rpt, line.DT, , page, Pages, line.NullSection)
+                    ' A line taller than the page's room is placed alone on its page.
+                    If StartY + TH > MaxY And StartY > TopY Then
                         CPage = j
                         GoTo nxtPage
                     End If
-                    StartY += rpt.sections(line.SecID).h
+                    If col < rpt.Cols And rpt.sections(line.SecID).SectionType = SecType.Detail Then
+                        col += 1
+                    Else
+                        StartY += TH
+                        col = 1
+                    End If
                     CPage = j + 1
                 End If
             Next
         End If
+        gMeasure.Dispose()
         Pages = page
         page = 0
         CurID = 0
@@ -335,6 +351,7 @@ nxt:
                 Dim frs As Boolean = True
                 Dim col As Integer = 1
                 Dim X As Integer = StartX
+                Dim TopY As Integer = StartY
                 For j = CurID To LineList.Count - 1
                     Dim line As LineData = LineList(j)
                     If rpt.sections(line.SecID).IsVisible Then
@@ -343,10 +360,12 @@ nxt:
                             TH = line.h
                         End If
                         ' CurID already points at this line, so the next page resumes with it. py
-                        ' is cleared so the next page starts at the top margin.
-                        If StartY + TH > MaxY Then
+                        ' is cleared so the next page starts at the top margin. A line taller than
+                        ' the page's room is printed alone on its page.
+                        If StartY + TH > MaxY And StartY > TopY Then
                             e.HasMorePages = True
                             py = 0
+                            RaiseEvent EndPrint(g, e, page)
                             Return
                         End If
                         If rpt.sections(line.SecID).SectionType = SecType.Detail Then
@@ -427,9 +446,10 @@ nxt:
                 CurID = 0
                 Return
             Else
-                ' The next copy is drawn one report height lower on the same Graphics by jumping
-                ' back to nxt. This raises StartPrint again and increments page.
-                py = rpt.h
+                ' The next copy is drawn below the copies before it, rpt.Sep under the last, on the
+                ' same Graphics by jumping back to nxt. This raises StartPrint again and
+                ' increments page.
+                py = copy * (rpt.h + rpt.Sep) - rpt.Sep
                 CurID = 0
             End If
         Else

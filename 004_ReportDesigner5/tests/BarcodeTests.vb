@@ -20,6 +20,8 @@ Public Class BarcodeTests
         Dim bmpCode As Bitmap = New Barcodes.Code128().Generate("AB")
         ' Each module is a line 4 pixels wide centred on its x. Start B, "A", "B", then check symbol (104 + 1 * 33 + 2 * 34) Mod 103 = 102, then stop.
         Assert.Equal("11010010000" & "10100011000" & "10001011000" & "11110101110" & "1100011101011", Modules(bmpCode, -2, 4, 100, 57))
+        ' "T" is 52; the check symbol is (104 + 52) Mod 103 = 53.
+        Assert.Equal("11010010000" & "11011100010" & "11011101110" & "1100011101011", Modules(New Barcodes.Code128().Generate("T"), -2, 4, 100, 46))
     End Sub
 
     <Theory>

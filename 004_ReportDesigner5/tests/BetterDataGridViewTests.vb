@@ -22,7 +22,8 @@ Public Class BetterDataGridViewTests
 
     <Fact>
     Public Sub ARowDroppedOnAnotherTakesItsPlaceButNotOnItselfOrTheNewRow()
-        Dim objGrid As New DragGrid With {.Dock = DockStyle.Fill, .AllowUserToOrderRows = True, .AllowDrop = True}
+        Dim objGrid As New DragGrid With {.Dock = DockStyle.Fill, .AllowUserToOrderRows = True}
+        Assert.True(objGrid.AllowDrop)
         Using frmGrid As New Form With {.Width = 300, .Height = 300}
             frmGrid.Controls.Add(objGrid)
             objGrid.Columns.Add("Tag", "Tag")

@@ -76,6 +76,28 @@ Public Class PrintReportTests
             objColors.Add(bmpPage.GetPixel(bmpPage.Width \ 2, intY).ToArgb)
         Next
         Assert.Contains(Color.AliceBlue.ToArgb, objColors)
+        objPrint.Print(False)
+        Assert.Equal({1, 1}, intStarts)
+    End Sub
+
+    <Fact>
+    Public Sub GroupsOnDatesAndEmptyValuesKeepTheirRows()
+        Dim objReport As Report = Design(6)
+        objReport.DataSource.Columns.Add("Day", GetType(Date))
+        For intRow As Integer = 0 To 5
+            objReport.DataSource.Rows(intRow)("Day") = New Date(2026, 12, 5 + intRow Mod 2)
+        Next
+        objReport.DataSource.Rows(0)("Area") = DBNull.Value
+        objReport.sections(2).GrpOn = "Area,Day"
+        Dim objCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim objPrint As PrintReport = Nothing
+            Render(objReport, objPrint)
+            Assert.Equal(6, Lines(objPrint).Count(Function(l) l.StartsWith("3:")))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = objCulture
+        End Try
     End Sub
 
     <Fact>
@@ -89,9 +111,24 @@ Public Class PrintReportTests
         Dim intRoom As Integer = intPageHeight - objReport.Margin.Top - objReport.Margin.Bottom - 80
         Assert.InRange(objPages.Length, CInt(Math.Ceiling(2565 / intRoom)), CInt(Math.Ceiling(2565 / intRoom)) + 1)
         Assert.Equal(objPages.Length, Field(Of Integer)(objPrint, "Pages"))
-        ' StartPrint comes on every page, EndPrint once a copy is finished.
+        ' StartPrint and EndPrint come on every page.
         Assert.Equal(Enumerable.Range(1, objPages.Length), intStarts)
-        Assert.Equal({objPages.Length}, intEnds)
+        Assert.Equal(Enumerable.Range(1, objPages.Length), intEnds)
+        ' Rows measured taller than their band, on a report as high as the page, and a band
+        ' taller than the page, which stands alone on its page.
+        Dim objTall As Report = Design(60)
+        objTall.h = intPageHeight
+        For Each drRow As DataRow In objTall.DataSource.Rows
+            drRow("Tag") &= String.Concat(Enumerable.Repeat(" measured", 30))
+        Next
+        objTall.sections(3)._autoheight = True
+        Assert.Equal(Render(objTall, objPrint).Length, Field(Of Integer)(objPrint, "Pages"))
+        objTall = Design(2)
+        objTall.sections(3).h = 2000
+        Dim objRender As Task(Of Integer) = Task.Run(Function() Render(objTall, objPrint).Length)
+        Assert.True(objRender.Wait(30000))
+        Assert.Equal(5, objRender.Result)
+        Assert.Equal(5, Field(Of Integer)(objPrint, "Pages"))
     End Sub
 
     <Fact>
@@ -113,7 +150,9 @@ Public Class PrintReportTests
         Dim intOnePage As Integer = Render(objReport, objPrint).Length
         objReport.Cols = 2
         intEnds.Clear()
-        Assert.True(Render(objReport, objPrint).Length < intOnePage)
+        Dim intColumnPages As Integer = Render(objReport, objPrint).Length
+        Assert.True(intColumnPages < intOnePage)
+        Assert.Equal(intColumnPages, Field(Of Integer)(objPrint, "Pages"))
         objReport = Design()
         objReport.Copies = 2
         intStarts.Clear()
@@ -127,5 +166,12 @@ Public Class PrintReportTests
         intStarts.Clear()
         Assert.Single(Render(objReport, objPrint))
         Assert.Equal({1, 2}, intStarts)
+        ' A third stacked copy goes below the second.
+        objReport = Design(3)
+        objReport.CopyStyle = Report.CopyMode.SamePage
+        objReport.Copies = 3
+        objReport.h = 385
+        Dim bmpStacked As Bitmap = CType(Render(objReport, objPrint).Single.Image, Bitmap)
+        Assert.Contains(Enumerable.Range(2 * 385 + 40, 300), Function(y) Enumerable.Range(0, bmpStacked.Width \ 2).Any(Function(x) bmpStacked.GetPixel(2 * x, y).A > 128 AndAlso bmpStacked.GetPixel(2 * x, y).GetBrightness < 0.5))
     End Sub
 End Class
