@@ -105,9 +105,8 @@ Public Class clsPROFICY_HISTORIAN_API
             End If
             ToDate = New IHU_TIMESTAMP(Convert.ToDateTime(dtpToDate).ToUniversalTime)
 
-            ' Tag paths are joined with commas and split again, so a TagPath containing a
-            ' comma becomes two names. An empty table yields one empty name.
-            tags = String.Join(",", (From row In MyTagDataTable.Rows Select CStr(row("TagPath"))).ToArray).Split(","c)
+            ' One name per TagPath; an empty table yields no names.
+            tags = (From row In MyTagDataTable.Rows Select CStr(row("TagPath"))).ToArray
             ''''FROM DATE TO DATE''''
             If strDataPattern = "R" Then
                 GetRawData(MyTagDataTable, blnMsgBoxAlert, FuncEx)
@@ -133,9 +132,7 @@ Public Class clsPROFICY_HISTORIAN_API
             dtTags.Columns.Add("TagIndex", GetType(String))
             dtTags.Columns.Add("TagName", GetType(String))
 
-            ' This connect call uses the default alert setting, so a connection error shows a
-            ' message box even when blnMsgBoxAlert is False.
-            ihuHandel = ConnectPROFICY_HISTORIANServer(strServerName, strOPCUserName, strOPCPassword)
+            ihuHandel = ConnectPROFICY_HISTORIANServer(strServerName, strOPCUserName, strOPCPassword, blnMsgBoxAlert, FuncEx)
             If IHUAPI.ihuIsServerConnected(ihuHandel) = True Then
 
                 result = IHUAPI.ihuFetchTagCacheEx(ihuHandel, iTagCount)
@@ -182,9 +179,8 @@ Public Class clsPROFICY_HISTORIAN_API
 
             For Each strTagName As String In tags
                 ' If no row matches this tag, lngTagConfigId keeps the value from the previous
-                ' tag or the previous call. A quote in the tag name breaks the filter
-                ' expression, and the resulting exception stops the remaining tags.
-                dr = MyTagDataTable.Select("TagPath='" & strTagName.ToString & "'").FirstOrDefault()
+                ' tag or the previous call. A quote in the tag name is doubled for the filter.
+                dr = MyTagDataTable.Select("TagPath='" & strTagName.ToString.Replace("'", "''") & "'").FirstOrDefault()
                 If Not dr Is Nothing Then
                     lngTagConfigId = dr("TagConfigId")
                 End If
@@ -236,7 +232,7 @@ Public Class clsPROFICY_HISTORIAN_API
                     retrievevalue = tagvalues(j)
                     ' If no row matches this tag, lngTagConfigId keeps the value from the
                     ' previous tag or the previous call.
-                    dr = MyTagDataTable.Select("TagPath='" & retrievevalue.Tagname.ToString & "'").FirstOrDefault()
+                    dr = MyTagDataTable.Select("TagPath='" & retrievevalue.Tagname.ToString.Replace("'", "''") & "'").FirstOrDefault()
                     If Not dr Is Nothing Then
                         lngTagConfigId = dr("TagConfigId")
                     End If

@@ -217,9 +217,8 @@ Public Class clsPageHeader
                     MyLeftFormulaDataTable(forIndex) = objclsCreateReport.TableDataTable(MyLeft_Tables.Rows(forIndex)("TableId"), "Formula")
                     MyLeftTagDataTable(forIndex) = objclsCreateReport.TableDataTable(MyLeft_Tables.Rows(forIndex)("TableId"), MyLeft_Tables.Rows(forIndex)("TableType"))
                     ' IndentationLeft is only raised here, never lowered, so it holds the widest
-                    ' cell of any left panel. If the cell table is Nothing, the outer Try swallows
-                    ' the error and the remaining setup is skipped.
-                    IndentationLeftRightValue = MyReports_Tables_Cells.Compute("Max(CellWidth)", "TableId=" & MyLeft_Tables.Rows(forIndex)("TableId")).ToString
+                    ' cell of any left panel. A panel without cells counts as 0 wide.
+                    IndentationLeftRightValue = Val(MyReports_Tables_Cells?.Compute("Max(CellWidth)", "TableId=" & MyLeft_Tables.Rows(forIndex)("TableId")).ToString)
                     If IndentationLeftRightValue > IndentationLeft Then
                         IndentationLeft = IndentationLeftRightValue
                     End If
@@ -234,7 +233,7 @@ Public Class clsPageHeader
                 For forIndex As Integer = 0 To MyRight_Tables.Rows.Count - 1
                     MyRightFormulaDataTable(forIndex) = objclsCreateReport.TableDataTable(MyRight_Tables.Rows(forIndex)("TableId"), "Formula")
                     MyRightTagDataTable(forIndex) = objclsCreateReport.TableDataTable(MyRight_Tables.Rows(forIndex)("TableId"), MyRight_Tables.Rows(forIndex)("TableType"))
-                    IndentationLeftRightValue = MyReports_Tables_Cells.Compute("Max(CellWidth)", "TableId=" & MyRight_Tables.Rows(forIndex)("TableId")).ToString
+                    IndentationLeftRightValue = Val(MyReports_Tables_Cells?.Compute("Max(CellWidth)", "TableId=" & MyRight_Tables.Rows(forIndex)("TableId")).ToString)
                     If IndentationLeftRightValue > IndentationRight Then
                         IndentationRight = IndentationLeftRightValue
                     End If
@@ -397,14 +396,15 @@ Public Class clsPageHeader
                 FooterTable = objItextSharp.CreateTable(forIndex, MyFooterTagDataTable(forIndex))
 
                 If forIndex = MyFooterReports_Tables.Rows.Count - 1 Then
-                    ' With SpacingAfter 10 and height 40, the last table is written at y 60, the
-                    ' limit becomes 110, and the table before it is written at 105.
+                    ' A table is written downward from its top y. With SpacingAfter 10, the last
+                    ' table's top is at y 60 and the limit becomes 70; a table of height 40 before
+                    ' it has its top at 105, and its bottom at 65.
                     HeaderYPosition = document.PageSize.GetBottom(50) + MyFooterReports_Tables.Rows(forIndex)("SpacingAfter")
-                    HeaderYLimit = HeaderYPosition + FooterTable.TotalHeight + MyFooterReports_Tables.Rows(forIndex)("SpacingAfter")
+                    HeaderYLimit = HeaderYPosition + MyFooterReports_Tables.Rows(forIndex)("SpacingAfter")
                 Else
-                    ' Each earlier footer table is placed 5 points below the running limit.
-                    HeaderYPosition = HeaderYLimit - 5
-                    HeaderYLimit = HeaderYPosition + FooterTable.TotalHeight + MyFooterReports_Tables.Rows(forIndex)("SpacingAfter")
+                    ' Each earlier footer table's bottom is placed 5 points below the running limit.
+                    HeaderYPosition = HeaderYLimit - 5 + FooterTable.TotalHeight
+                    HeaderYLimit = HeaderYPosition + MyFooterReports_Tables.Rows(forIndex)("SpacingAfter")
                 End If
 
 

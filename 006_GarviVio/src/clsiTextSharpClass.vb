@@ -11,6 +11,7 @@ Public Class clsiTextSharpClass
     Private ReadOnly lngReportId As Long
     Private ReadOnly strReportSection As String
     Private ReadOnly objWriter As PdfWriter
+    Private ReadOnly objDocument As Document
     Private ReadOnly objPageNoTemplate As PdfTemplate
     ''' <summary>
     ''' The width of the table built last, as a percentage of the page's content width.
@@ -18,13 +19,15 @@ Public Class clsiTextSharpClass
     Public dblTableCelllWidth As Single = 100
 
     ''' <summary>
-    ''' The document, display format, worker and formula table are taken as the callers pass them;
-    ''' the tables are laid out from the writer, the report's tables and the page-count template.
+    ''' The display format, worker and formula table are taken as the callers pass them; the tables
+    ''' are laid out from the document's width, the writer, the report's tables and the page-count
+    ''' template.
     ''' </summary>
     Public Sub New(ByVal lngReportId As Long, ByVal strReportSection As String, ByVal objWriter As PdfWriter, ByVal objDocument As Document, ByVal strDisplayFormat As String, ByVal objBackgroundWorker As BackgroundWorker, ByVal objFormulaDataTable As DataTable, ByVal objPageNoTemplate As PdfTemplate)
         Me.lngReportId = lngReportId
         Me.strReportSection = strReportSection
         Me.objWriter = objWriter
+        Me.objDocument = objDocument
         Me.objPageNoTemplate = objPageNoTemplate
     End Sub
 
@@ -68,6 +71,8 @@ Public Class clsiTextSharpClass
                 AddRow(objTable, drCells, intRow, intColumns, dtTagData, -1)
             End If
         Next
+        ' A width gives the table its TotalHeight, by which the page header and footer stack tables.
+        objTable.TotalWidth = (objDocument.PageSize.Width - objDocument.LeftMargin - objDocument.RightMargin) * dblTableCelllWidth / 100
         Return objTable
     End Function
 

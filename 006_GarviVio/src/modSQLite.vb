@@ -145,6 +145,9 @@ Public Module modSQLite
             ' The connection stays open for the reader and closes with it.
             Return MyCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
+            ' Without a reader nothing else releases the command and the connection.
+            If Not IsNothing(MyCommand) Then MyCommand.Dispose()
+            SQLiteConn.Dispose()
             MsgBox(ex.Message, MsgBoxStyle.Information)
             Return Nothing
         Finally
@@ -318,7 +321,7 @@ Public Module modSQLite
                 ' databases.
                 If dtConnectionData.Rows(0).Item("SourceDataBase_Suffix").ToString <> String.Empty Then
 
-                    strSQlConnectionString = strSQlConnectionString.Replace(dtConnectionData.Rows(0).Item("SourceDataBase"), "Master")
+                    strSQlConnectionString = strSQlConnectionString.Replace("Initial Catalog=" & strDataBase & ";", "Initial Catalog=Master;")
                     strQuery = "SELECT Top 1 Name from sys.databases where database_id > 4 and name like '" & Replace(dtConnectionData.Rows(0).Item("SourceDataBase_Suffix").ToString, "'", "''") & "%' order by create_date desc"
                     MySQLDataTable = GetSQLDataTable(strQuery, strSQlConnectionString, False, FuncEx)
 
@@ -337,8 +340,8 @@ Public Module modSQLite
                     Else
                         strDataBase = dtConnectionData.Rows(0).Item("SourceDataBase").ToString
                     End If
-                    ' This is a case-sensitive replacement of the "Master" inserted above.
-                    strSQlConnectionString = strSQlConnectionString.Replace("Master", strDataBase)
+                    ' This replaces the catalog "Master" set above, and nothing else.
+                    strSQlConnectionString = strSQlConnectionString.Replace("Initial Catalog=Master;", "Initial Catalog=" & strDataBase & ";")
                 End If
                 Try
                     Dim objSQLConnection As New SqlClient.SqlConnection(strSQlConnectionString)
@@ -373,7 +376,7 @@ Public Module modSQLite
     ''' Here strDBPath is the full path of the database file, not a folder, and nothing is appended
     ''' to it. Returns False when the open fails.
     ''' </summary>
-    Public Function CheckSQLiteDatbaseConnectivity(ByVal strDBPath As String, ByVal strDBPassword As String, ByVal OutEx As Exception) As Boolean
+    Public Function CheckSQLiteDatbaseConnectivity(ByVal strDBPath As String, ByVal strDBPassword As String, ByRef OutEx As Exception) As Boolean
         Dim BlnCheck As Boolean = True
         Try
             Dim objADOConn As SQLiteConnection

@@ -39,7 +39,9 @@ Public Class ModSQLiteTests
     <Fact>
     Public Sub AMissingFolderFailsToOpenWithItsPathInTheMessage()
         Assert.True(CheckSQLiteDatbaseConnectivity(strDBPath & strConfigDBName, String.Empty, Nothing))
-        Assert.False(CheckSQLiteDatbaseConnectivity(Path.Combine(strDBPath, "missing", "Config.db"), String.Empty, Nothing))
+        Dim objException As Exception = Nothing
+        Assert.False(CheckSQLiteDatbaseConnectivity(Path.Combine(strDBPath, "missing", "Config.db"), String.Empty, objException))
+        Assert.NotNull(objException)
         strDBPath = Path.Combine(strDBPath, "missing") & Path.DirectorySeparatorChar
         Assert.EndsWith(Path.Combine("missing", "Config.db"), ConnectSQLiteDatbase())
         Assert.False(ConnectConfigDB())

@@ -66,6 +66,31 @@ Public Class ReportTests
         Assert.DoesNotContain("DEMO", String.Join(vbLf, PdfText(pdfPath)))
     End Sub
 
+    ''' <summary>
+    ''' The top and bottom of a word's first place in the PDF (points from the page's top).
+    ''' </summary>
+    Private Shared Function WordTopBottom(ByVal strBoxes As String, ByVal strWord As String) As Double()
+        Dim objMatch = Text.RegularExpressions.Regex.Match(strBoxes, "yMin=""([\d.]+)"" xMax=""[\d.]+"" yMax=""([\d.]+)"">" & strWord & "<")
+        Assert.True(objMatch.Success, strWord)
+        Return {Double.Parse(objMatch.Groups(1).Value, Globalization.CultureInfo.InvariantCulture), Double.Parse(objMatch.Groups(2).Value, Globalization.CultureInfo.InvariantCulture)}
+    End Function
+
+    <Fact>
+    Public Sub APanelWithoutCellsAndATallerFooterTableLeaveTheOtherTablesInPlace()
+        UpdateSQLLiteTabelQuery("INSERT INTO Reports_Tables (TableId, ReportId, ReportSection, TableSrNo, TableType, TableWidth) VALUES (5, 1, 'PHL', 1, 'STD', 20), (6, 1, 'PHR', 1, 'STD', 20), (7, 1, 'PF', 0, 'STD', 100);
+INSERT INTO Reports_Tables_Cells (CellId, ReportId, TableId, RowNo, ColumnNo, CellWidth) VALUES (20, 1, 6, 0, 0, 1), (21, 1, 7, 0, 0, 1), (22, 1, 7, 1, 0, 1), (23, 1, 7, 2, 0, 1);
+INSERT INTO Reports_Tables_Cells_Controls (ControlId, ReportId, CellId, ControlType, ControlText, ControlFonts, ControlColor) VALUES
+ (20, 1, 20, 380, 'RightPanel', 'Arial, 9pt', 'Black'), (21, 1, 21, 380, 'FootA', 'Arial, 9pt', 'Black'), (22, 1, 22, 380, 'FootB', 'Arial, 9pt', 'Black'), (23, 1, 23, 380, 'FootC', 'Arial, 9pt', 'Black');", strConfigDBName, False)
+        Reports_Tables_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables", strConfigDBName, False)
+        Reports_Tables_Cells_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells", strConfigDBName, False)
+        Reports_Tables_Cells_Controls_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables_Cells_Controls", strConfigDBName, False)
+        Call New clsCreateReport().CreateReport(1, "R", Nothing)
+        Dim strBoxes As String = PdfText(pdfPath, "-bbox")(0)
+        WordTopBottom(strBoxes, "RightPanel")
+        ' The earlier footer table, three rows high, ends above the last one, which holds the page number.
+        Assert.True(WordTopBottom(strBoxes, "FootC")(1) <= WordTopBottom(strBoxes, "Page")(0))
+    End Sub
+
     <Fact>
     Public Sub TagValuesComeOneRowPerLogTimeHoldingTheLastValue()
         intLogInterval = 90
