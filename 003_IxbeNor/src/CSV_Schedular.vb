@@ -21,6 +21,7 @@ Public NotInheritable Class CSV_Schedular
     Dim st
     Dim intColLoopIndex As Integer
     Dim strLastLogDatetime As String
+    Dim strRowLogDatetime As String
     Dim intDataLogLoopIndex As Long
     Dim FileName As String = "Schedule"
     Private Sub CSV_Schedular_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -164,9 +165,9 @@ Public NotInheritable Class CSV_Schedular
                                         strStep = strStep & "-2-" & MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString
                                         GoTo NextDataLogRow
                                     End If
-                                    strLastLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim & ""))
-                                    strStep = strStep & "-2-1-" & strLastLogDatetime
-                                    strValueString = strValueString & "'" & strLastLogDatetime & "'"
+                                    strRowLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim & ""))
+                                    strStep = strStep & "-2-1-" & strRowLogDatetime
+                                    strValueString = strValueString & "'" & strRowLogDatetime & "'"
                                 Else
                                     strStep = strStep & "-3-"
                                     strValueString = strValueString & "'" & ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim & "") & "'"
@@ -187,7 +188,11 @@ Public NotInheritable Class CSV_Schedular
 
                         strQuery = strColString & strValueString
                         strStep = strStep & "-6-"
-                        InsertSQLRecordQuery(strQuery, strSQlConnectionString, False)
+                        ' A failed insert ends the file's import, so the stored time stays below the
+                        ' row and the next run tries it again. The stored time is the newest row
+                        ' inserted.
+                        If InsertSQLRecordQuery(strQuery, strSQlConnectionString, False) = 0 Then Exit For
+                        If strRowLogDatetime > strLastLogDatetime Then strLastLogDatetime = strRowLogDatetime
                     Catch ex As Exception
                         UpdateScheduleLog("DATA LOG LOOP " & strStep & vbNewLine & strQuery & vbNewLine & ex.Message, FileName)
                     End Try
@@ -195,6 +200,7 @@ NextDataLogRow:
                 Next
                 strQuery = "Update Source_Config_Files SET LastDataLogDateTime='" & strLastLogDatetime & "' WHERE SourceFileId=" & MySource_Config_Files_DataTable.Rows(i)("SourceFileId")
                 UpdateSQLLiteTabelQuery(strQuery, strConfigDBName, False)
+                MySource_Config_Files_DataTable.Rows(i)("LastDataLogDateTime") = strLastLogDatetime
             Next
             If MyDataTable IsNot Nothing Then MyDataTable.Dispose()
             If MyCSVLogData IsNot Nothing Then MyCSVLogData.Dispose()
@@ -243,7 +249,7 @@ NextDataLogRow:
             Try
                 values = line.Split(New Char() {" "c}, 9, StringSplitOptions.RemoveEmptyEntries)
                 remoteFileName = values(8)
-                If url.Contains(remoteFileName) Then
+                If url.EndsWith("/" & remoteFileName) Then
                     request = System.Net.WebRequest.Create(url)
                 Else
                     request = System.Net.WebRequest.Create(url & remoteFileName)

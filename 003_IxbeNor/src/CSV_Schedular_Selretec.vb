@@ -23,6 +23,7 @@ Public Class CSV_Schedular_Selretec
     Dim st
     Dim intColLoopIndex As Integer
     Dim strLastLogDatetime As String
+    Dim strRowLogDatetime As String
     Dim intDataLogLoopIndex As Long
     Dim FileName As String = "Schedule"
     Private Sub CSV_Schedular_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -55,7 +56,10 @@ Public Class CSV_Schedular_Selretec
         MySource_Config_DataTable = GetSQLiteDataTable(strQuery, strConfigDBName, False)
         strQuery = "SELECT * FROM Source_Config_Files WHERE SourceId=" & strArgumentsParameter
         MySource_Config_Files_DataTable = GetSQLiteDataTable(strQuery, strConfigDBName, False)
-        If MySource_Config_Files_DataTable Is Nothing Then UpdateScheduleLog("UNABLE TO FIND RECORDS FOR Source_Config_Files", FileName)
+        If MySource_Config_Files_DataTable Is Nothing Then
+            UpdateScheduleLog("UNABLE TO FIND RECORDS FOR Source_Config_Files", FileName)
+            End
+        End If
         For intFiledIndex = 0 To MySource_Config_Files_DataTable.Rows.Count - 1
             Dim credentials As System.Net.NetworkCredential
             If Not MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() = String.Empty Then
@@ -168,8 +172,8 @@ Public Class CSV_Schedular_Selretec
                                         blnSkipRow = True
                                         Exit For
                                     End If
-                                    strLastLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim))
-                                    strStep = strStep & "-2-1-" & strLastLogDatetime
+                                    strRowLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim))
+                                    strStep = strStep & "-2-1-" & strRowLogDatetime
                                 ElseIf MyCSVLogData.Columns(intColLoopIndex).ColumnName.ToString() = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString() Then
                                     If DateTime.TryParseExact(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex), "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.None, MyCSVDateTime) Then
                                         strStep = strStep & "-1"
@@ -180,9 +184,9 @@ Public Class CSV_Schedular_Selretec
                                         blnSkipRow = True
                                         Exit For
                                     End If
-                                    strLastLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim))
-                                    strStep = strStep & "-2-1-" & strLastLogDatetime
-                                    strValueString = strValueString & "'" & strLastLogDatetime & "'"
+                                    strRowLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim))
+                                    strStep = strStep & "-2-1-" & strRowLogDatetime
+                                    strValueString = strValueString & "'" & strRowLogDatetime & "'"
                                 Else
                                     strStep = strStep & "-3-"
                                     strValueString = strValueString & "'" & ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim) & "'"
@@ -202,13 +206,18 @@ Public Class CSV_Schedular_Selretec
                         strStep = strStep & "-5-"
                         strQuery = strColString & strValueString
                         strStep = strStep & "-6-"
-                        InsertSQLRecordQuery(strQuery, strSQlConnectionString, False)
+                        ' A failed insert ends the file's import, so the stored time stays below the
+                        ' row and the next run tries it again. The stored time is the newest row
+                        ' inserted.
+                        If InsertSQLRecordQuery(strQuery, strSQlConnectionString, False) = 0 Then Exit For
+                        If strRowLogDatetime > strLastLogDatetime Then strLastLogDatetime = strRowLogDatetime
                     Catch ex As Exception
                         UpdateScheduleLog("DATA LOG LOOP " & strStep & vbCrLf & strQuery & vbCrLf & ex.Message, FileName)
                     End Try
                 Next
                 strQuery = "Update Source_Config_Files SET LastDataLogDateTime='" & strLastLogDatetime & "' WHERE SourceFileId=" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId")
                 UpdateSQLLiteTabelQuery(strQuery, strConfigDBName, False)
+                MySource_Config_Files_DataTable.Rows(intFiledIndex)("LastDataLogDateTime") = strLastLogDatetime
             Next
             If Not MyDataTable Is Nothing Then MyDataTable.Dispose()
             If Not MyCSVLogData Is Nothing Then MyCSVLogData.Dispose()
@@ -255,7 +264,7 @@ Public Class CSV_Schedular_Selretec
                 If Not targetPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) Then
                     Throw New IO.IOException("Invalid file name in listing: " & name)
                 End If
-                If url.Contains(name) Then
+                If url.EndsWith("/" & name) Then
                     request = DirectCast(Net.WebRequest.Create(url), System.Net.FtpWebRequest)
                 Else
                     request = DirectCast(Net.WebRequest.Create(url & name), System.Net.FtpWebRequest)

@@ -151,14 +151,14 @@ Public NotInheritable Class Report_Schedule
                     If Not Reports_Schedule_DT.Rows(0)("ReportType").ToString.Contains("DB") Then
                         ' A monthly report covers the whole calendar month before the window
                         ' start. First the end is moved one month back. The start then becomes the
-                        ' 1st of that month, and the end becomes that month's last day. For a
-                        ' start on the 5th of April, the window is 1 March to 31 March. New Date
-                        ' gives midnight, so the end is 00:00 on the last day.
+                        ' 1st of that month, and the end becomes 00:00 on the 1st of the next month,
+                        ' so the last day is covered. For a start on the 5th of April, the window
+                        ' is 1 March 00:00 to 1 April 00:00.
                         strReportFilterToDateTime = TranslateDateTime(DateAdd(DateInterval.Month, -1, CDate(strReportFilterFromDateTime)))
                         ' This line and the next read the shifted end value from the previous
                         ' line, so these three lines must stay in this order.
                         strReportFilterFromDateTime = TranslateDateTime(New Date(CDate(strReportFilterToDateTime).Year, CDate(strReportFilterToDateTime).Month, 1))
-                        strReportFilterToDateTime = TranslateDateTime(New Date(CDate(strReportFilterToDateTime).Year, CDate(strReportFilterToDateTime).Month, Date.DaysInMonth(CDate(strReportFilterToDateTime).Year, CDate(strReportFilterToDateTime).Month)))
+                        strReportFilterToDateTime = TranslateDateTime(New Date(CDate(strReportFilterToDateTime).Year, CDate(strReportFilterToDateTime).Month, Date.DaysInMonth(CDate(strReportFilterToDateTime).Year, CDate(strReportFilterToDateTime).Month)).AddDays(1))
                     Else
                         ' Monthly backups use a window of zero length, starting and ending at the
                         ' same moment.
@@ -183,8 +183,10 @@ Public NotInheritable Class Report_Schedule
                 End If
                 ' The next window starts one minute after this window ends. Its time of day is
                 ' then replaced by the ScheduleDateTime time, or by 23:59:59 for DBT, so each
-                ' period begins at the configured time.
+                ' period begins at the configured time. A monthly report's window is the month
+                ' before its start, so its next start is one month later still.
                 strLastScheduleExecDate = DateAdd(DateInterval.Minute, 1, CDate(strReportFilterToDateTime))
+                If Reports_Schedule_DT.Rows(0)("ScheduleType") = "M" AndAlso Not Reports_Schedule_DT.Rows(0)("ReportType").ToString.Contains("DB") Then strLastScheduleExecDate = DateAdd(DateInterval.Month, 1, CDate(strLastScheduleExecDate))
                 strLastScheduleExecDate = TranslateDateTime(strLastScheduleExecDate)
                 If Reports_Schedule_DT.Rows(0)("ReportType").ToString.Contains("DBT") Then
                     strLastScheduleExecDate = TranslateDate(strLastScheduleExecDate) & " " & "23:59:59"
@@ -198,8 +200,9 @@ Public NotInheritable Class Report_Schedule
                     UpdateSQLLiteTabelQuery("Update Reports_Schedule Set LastScheduleExecDate='" & strLastScheduleExecDate & "' Where ScheduleId=" & Val(strArguments(0)), strConfigDBName, True)
                 End If
             Catch ex As Exception
-                ' This logs the report most recently loaded into Reports_DT.
-                UpdateScheduleLog("ERROR PROCESSING :- " & Reports_DT.Rows(0)("ReportName"), "Schedule")
+                ' This logs the report most recently loaded into Reports_DT, or the error when no
+                ' report was loaded yet.
+                UpdateScheduleLog("ERROR PROCESSING :- " & If(Reports_DT Is Nothing, ex.Message, Reports_DT.Rows(0)("ReportName")), "Schedule")
             End Try
         Next
         Application.Exit()
@@ -259,17 +262,20 @@ Public NotInheritable Class Report_Schedule
             ' number of columns, so keep the two column lists aligned. ORDER BY sorts the combined
             ' rows.
             Dim strSQL As String = strQuery & strGeneralQuery & " UNION ALL " & strTagCB_Query & strTagGBCB_Query & " ORDER BY TableSrNo,RowNo,ColumnNo"
-            Reports_Tag_DataTable = GetSQLiteDataTable(strSQL, strConfigDBName, True)
+            Reports_Tag_DataTable = GetSQLiteDataTable(strSQL, strConfigDBName, False)
             ' If no tags match the unit filter, the query runs again with only rows that have no
             ' unit (NULL, '0' or '').
             If Reports_Tag_DataTable.Rows.Count = 0 Then
                 strGeneralQuery = " AND (RTCCT.UnitId  IS NULL OR RTCCT.UnitId='0' or RTCCT.UnitId='')"
                 strTagGBCB_Query = " AND (RTCCT.UnitId  IS NULL OR RTCCT.UnitId='0' or RTCCT.UnitId='')"
                 strSQL = strQuery & strGeneralQuery & " UNION ALL " & strTagCB_Query & strTagGBCB_Query & " ORDER BY TableSrNo,RowNo,ColumnNo"
-                Reports_Tag_DataTable = GetSQLiteDataTable(strSQL, strConfigDBName, True)
+                Reports_Tag_DataTable = GetSQLiteDataTable(strSQL, strConfigDBName, False)
             End If
         Catch ex As Exception
-            MsgBox(ex.Message, MsgBoxStyle.Information, "GETTING TAG DETAILS")
+            ' The run is unattended: the error is logged and the pass fails, so no report is made
+            ' without its tags.
+            UpdateScheduleLog("GETTING TAG DETAILS: " & ex.Message, "Schedule")
+            Throw
         End Try
     End Sub
 
@@ -580,8 +586,6 @@ Public NotInheritable Class Report_Schedule
     End Function
 
     Private Sub SendEmail(strEmailFilePath As String)
-        SmtpServer = New SmtpClient()
-        mail = New MailMessage()
         If SMTP_Config_DT Is Nothing Then
             UpdateScheduleLog("SMTP CONFIG NOT DEFINED", "Schedule")
             Exit Sub
@@ -590,6 +594,8 @@ Public NotInheritable Class Report_Schedule
             UpdateScheduleLog("SMTP CONFIG NOT CONFIGURED", "Schedule")
             Exit Sub
         End If
+        SmtpServer = New SmtpClient()
+        mail = New MailMessage()
         ' Credentials are set only when SMTPAuthentication is "1". Otherwise the client's default
         ' credential setting is used.
         If SMTP_Config_DT.Rows(0)("SMTPAuthentication").ToString = "1" Then
@@ -756,9 +762,9 @@ Public NotInheritable Class Report_Schedule
         Dim strFileDate As String = String.Empty
         Try
             If strScheduleType = "D" Or strScheduleType = "W" Then
-                ' Only the single file stamped two periods back is deleted. Older stamps are never
-                ' checked, so a missed run leaves that file in place.
-                strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Day, -2, Now())), "DDMMYYYY")
+                ' Only the single file stamped two periods back (two days, or two weeks) is
+                ' deleted. Older stamps are never checked, so a missed run leaves that file in place.
+                strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Day, If(strScheduleType = "W", -14, -2), Now())), "DDMMYYYY")
             ElseIf strScheduleType = "M" Then
                 strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Month, -2, Now())), "MMYYYY")
             ElseIf strScheduleType = "Y" Then

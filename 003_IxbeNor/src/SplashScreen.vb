@@ -190,19 +190,22 @@ Public NotInheritable Class SplashScreen
                     ElseIf col1UnitCopy.Rows(Index)("ColumnNo") = 3 Then
                         ' Status column 3: 0 shows OFF in red, 1 shows ON in green, and 2 shows NO
                         ' COMM in black.
-                        strControlText = "^ReportTag^.^{ControlId}^ ^=^ ^0^,^OFF^,^FieldValue^|^ReportTag^.^{ControlTagId}^ ^=^ ^1^,^ON^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^2^,^NO COMM^,^FieldValue^"
+                        strControlText = "^ReportTag^.^{ControlId}^ ^=^ ^0^,^OFF^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^1^,^ON^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^2^,^NO COMM^,^FieldValue^"
                         strControlText = strControlText.Replace("{ControlId}", col1UnitCopy.Rows(Index)("ControlId"))
                         strSQLQuery = "Cluster1." & dtLocalUnit.Rows(0)("UnitName") & "_ONOFF_STS"
                         dtControlTag = dtTagConfig.Select("TagName='" & strSQLQuery & "'").CopyToDataTable
                         strControlText = strControlText.Replace("{TagConfigId}", dtControlTag.Rows(0)("TagConfigId"))
                         strControlFont = "||"
-                        strControlColor = "^ReportTag^.^{ControlId}^ ^=^ ^0^,^Red^,^FieldValue^|^ReportTag^.^{TagConfigId}^ ^=^ ^1^,^Green^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^2^,^Black^,^FieldValue^"
+                        strControlColor = "^ReportTag^.^{ControlId}^ ^=^ ^0^,^Red^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^1^,^Green^,^FieldValue^|^ReportTag^.^{ControlId}^ ^=^ ^2^,^Black^,^FieldValue^"
                         strControlColor = strControlColor.Replace("{ControlId}", col1UnitCopy.Rows(Index)("ControlId"))
 
+                    Else
+                        ' Other columns have no rules.
+                        Continue For
                     End If
-                    ' Rows are inserted only for controls whose UnitId is 0; unit-bound controls
-                    ' are left as they are.
-                    If col1UnitCopy.Rows(Index)("UnitId") & "" <> 0 Then Continue For
+                    ' Rows are inserted only for controls whose UnitId is 0 or empty; unit-bound
+                    ' controls are left as they are.
+                    If Val(col1UnitCopy.Rows(Index)("UnitId") & "") <> 0 Then Continue For
                     strSQLQuery = "INSERT INTO Reports_Tables_Cells_Controls_Tags (ControlId,ReportId,UnitId,ControlText,ControlColor,ControlFonts,
                         ControlVisibility,TagType,TagConfigId,ControlFormat,
                         ReplaceTextCondition,ReplaceFontCondition,ReplaceColorCondition,CreatedBy,ModifedBy)"

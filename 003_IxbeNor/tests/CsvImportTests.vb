@@ -61,6 +61,26 @@ Public Class CsvImportTests
         Assert.Equal(24, Imported.Length)
     End Sub
 
+    ''' <summary>
+    ''' Rows out of time order, and a row whose insert fails: the time stored is that of the newest
+    ''' row inserted before the failure, so the next run takes the failed row again.
+    ''' </summary>
+    <Theory>
+    <InlineData(2, "LogDateTime TEXT, Temp TEXT CHECK (Temp <> 'bad')", "LogDateTime", "LogDateTime,Temp", " ")>
+    <InlineData(4, "Date TEXT, Time TEXT, Temp TEXT CHECK (Temp <> 'bad')", "Date", "Date,Time,Temp", ",")>
+    Public Sub TheNewestRowInsertedIsStoredAndAFailedRowIsTakenAgain(ByVal intType As Integer, ByVal strColumns As String, ByVal strDateTimeCol As String, ByVal strHeader As String, ByVal strSeparator As String)
+        Dim objProgram As ProgramRun = Program(intType, strColumns, strDateTimeCol, "C", String.Empty)
+        Dim strRows As String = strHeader & vbLf & String.Join(vbLf, {"10:01:00,1", "10:00:00,0", "10:02:00,bad", "10:03:00,3"}.Select(Function(r) "2026-12-14" & strSeparator & r)) & vbLf
+        File.WriteAllText(Path.Combine(strInput, "f.csv"), strRows)
+        Assert.True(objProgram.Run("1"))
+        Assert.Equal(2, Imported.Length)
+        Assert.Equal("2026-12-14 10:01:00", objProgram.ConfigValue("SELECT LastDataLogDateTime FROM Source_Config_Files"))
+        File.WriteAllText(Path.Combine(strInput, "f.csv"), strRows.Replace("bad", "2"))
+        Assert.True(objProgram.Run("1"))
+        Assert.Equal(4, Imported.Length)
+        Assert.Equal("2026-12-14 10:03:00", objProgram.ConfigValue("SELECT LastDataLogDateTime FROM Source_Config_Files"))
+    End Sub
+
     <Fact>
     Public Sub FilesAreMovedOrFetchedByFtp()
         Dim objProgram As ProgramRun = Program(2, "LogDateTime TEXT, Temp TEXT", "LogDateTime", "M", String.Empty)
@@ -87,6 +107,10 @@ Public Class CsvImportTests
         objProgram.Config("UPDATE Source_Config_Files SET FilePath = '" & strInput & "-missing'")
         Assert.True(objProgram.Run("1"))
         Assert.Contains(strInput & "-missing FOLDER NOT FOUND", objProgram.ScheduleLog)
+        Dim objDateAndTime As New ProgramRun(4)
+        objDateAndTime.Config("DROP TABLE Source_Config_Files")
+        Assert.True(objDateAndTime.Run("1", 30))
+        Assert.Contains("UNABLE TO FIND RECORDS FOR Source_Config_Files", objDateAndTime.ScheduleLog)
     End Sub
 
     <Fact>

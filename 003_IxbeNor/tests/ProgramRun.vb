@@ -47,13 +47,14 @@ Public Class ProgramRun
     End Sub
 
     ''' <summary>
-    ''' Starts the program and waits until it ends; False when it still runs after the time.
+    ''' Starts the program and waits until it ends; False when it still runs after the time, or
+    ''' ends with an unhandled exception.
     ''' </summary>
     Public Function Run(ByVal strArguments As String, Optional ByVal intSeconds As Integer = 120) As Boolean
         Start(strArguments)
         Dim blnEnded As Boolean = objProcess.WaitForExit(intSeconds * 1000)
         If Not blnEnded Then objProcess.Kill()
-        Return blnEnded
+        Return blnEnded AndAlso objProcess.ExitCode = 0
     End Function
 
     ''' <summary>

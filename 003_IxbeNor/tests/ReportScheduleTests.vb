@@ -67,7 +67,7 @@ Public Class ReportScheduleTests
             dtTo = dtFrom.AddDays(7)
         ElseIf strType = "M" Then
             dtFrom = New Date(dtLast.AddMonths(-1).Year, dtLast.AddMonths(-1).Month, 1)
-            dtTo = dtFrom.AddMonths(1).AddDays(-1)
+            dtTo = dtFrom.AddMonths(1)
         Else
             dtTo = dtFrom.AddYears(1)
         End If
@@ -75,6 +75,31 @@ Public Class ReportScheduleTests
         Assert.True(objProgram.Run("1"))
         Dim strText As String = PdfText("Daily Log_Line1_" & dtFrom.ToString("yyyyMMdd_HHmmss") & ".pdf")
         Assert.Matches(TranslateDateTime(dtFrom) & "\s+" & TranslateDateTime(dtTo), strText)
+    End Sub
+
+    <Fact>
+    Public Sub AMonthlyScheduleReportsEachElapsedMonthInTurn()
+        Dim dtLast As Date = Today.AddMonths(-2)
+        Schedule("M", "DL", dtLast, String.Empty, "'1', 'm', '1440'")
+        Assert.True(objProgram.Run("1"))
+        For Each dtMonth As Date In {dtLast.AddMonths(-1), dtLast}
+            Dim dtFrom As New Date(dtMonth.Year, dtMonth.Month, 1)
+            Assert.Matches(TranslateDateTime(dtFrom) & "\s+" & TranslateDateTime(dtFrom.AddMonths(1)), PdfText("Daily Log_Line1_" & dtFrom.ToString("yyyyMMdd_HHmmss") & ".pdf"))
+        Next
+        Assert.Equal(TranslateDate(New Date(Today.Year, Today.Month, 1)) & " 10:00:00", objProgram.ConfigValue("SELECT LastScheduleExecDate FROM Reports_Schedule"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailingPassIsLoggedAndTheRunEndsWithoutAReport()
+        Schedule("D", "DL", Today.AddDays(-1), String.Empty, "'1', 'm', '60'")
+        objProgram.Config("UPDATE Reports_Schedule SET DataDays = NULL")
+        Assert.True(objProgram.Run("1", 60))
+        Assert.Contains("ERROR PROCESSING :- ", objProgram.ScheduleLog)
+        objProgram.Config("UPDATE Reports_Schedule SET DataDays = 1; ALTER TABLE Tag_Configuration DROP COLUMN TagGroup")
+        Assert.True(objProgram.Run("1", 60))
+        Assert.Contains("GETTING TAG DETAILS", objProgram.ScheduleLog)
+        Assert.False(Directory.Exists(strOutput))
+        Assert.Equal(TranslateDate(Today.AddDays(-1)), objProgram.ConfigValue("SELECT LastScheduleExecDate FROM Reports_Schedule"))
     End Sub
 
     <Fact>
