@@ -147,7 +147,7 @@ Public Module modSQLite
         Catch ex As Exception
             ' Without a reader nothing else releases the command and the connection.
             If Not IsNothing(MyCommand) Then MyCommand.Dispose()
-            SQLiteConn.Dispose()
+            If Not IsNothing(SQLiteConn) Then SQLiteConn.Dispose()
             MsgBox(ex.Message, MsgBoxStyle.Information)
             Return Nothing
         Finally
