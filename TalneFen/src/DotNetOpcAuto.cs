@@ -86,7 +86,7 @@ namespace TalneFen
     /// </summary>
     [ComImport]
     [Guid("48BA9C63-26ED-4210-BE97-396CFD08658A")]
-    [TypeLibType((short)0x1040)]
+    [TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual)]
     public interface IOPCActivator
     {
         /// <summary>

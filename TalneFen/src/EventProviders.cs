@@ -5,7 +5,7 @@ namespace TalneFen
     using System.Runtime.InteropServices.ComTypes;
 
     /// <summary>
-    /// The other half of the event providers: the events forward to the add_ and remove_ methods,
+    /// The other half of the event providers (the first is EventProviderConnections.cs): the events forward to the add_ and remove_ methods,
     /// and Finalize, which Dispose calls, unadvises every sink still connected and releases the
     /// connection point.
     /// </summary>

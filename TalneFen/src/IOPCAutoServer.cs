@@ -12,7 +12,7 @@ namespace TalneFen
     /// <summary>
     /// Dispatch interface for the automation server; DefaultMember routes indexing to OPCGroups.
     /// </summary>
-    [ComImport, TypeLibType((short)0x1040), DefaultMember("OPCGroups"), Guid("CAB0C53A-E6A6-4223-8AA2-14CAD6F14A3E")]
+    [ComImport, TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual), DefaultMember("OPCGroups"), Guid("CAB0C53A-E6A6-4223-8AA2-14CAD6F14A3E")]
     public interface IOPCAutoServer
     {
         /// <summary>

@@ -12,7 +12,7 @@ namespace TalneFen
     /// <summary>
     /// Same DispIds as OPCGroupClass; both must change together or calls go to the wrong method.
     /// </summary>
-    [ComImport, Guid("DC37E960-DAEA-4F78-A551-76D115F50045"), TypeLibType((short)0x1040), DefaultMember("OPCItems")]
+    [ComImport, Guid("DC37E960-DAEA-4F78-A551-76D115F50045"), TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual), DefaultMember("OPCItems")]
     public interface IOPCGroup
     {
         /// <summary>

@@ -14,7 +14,7 @@ namespace TalneFen
     /// The base IEnumerable is redeclared with `new` so the COM new-enum DispId and its marshaler
     /// are bound.
     /// </summary>
-    [ComImport, DefaultMember("Item"), Guid("636E85DC-B386-4E13-B224-DC86FF6A96FA"), TypeLibType((short)0x1040)]
+    [ComImport, DefaultMember("Item"), Guid("636E85DC-B386-4E13-B224-DC86FF6A96FA"), TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual)]
     public interface IOPCGroups : IEnumerable
     {
         [TypeLibFunc(TypeLibFuncFlags.FRestricted), DispId(-4), MethodImpl(MethodImplOptions.InternalCall)]

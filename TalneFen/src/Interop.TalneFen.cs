@@ -8,7 +8,7 @@ namespace TalneFen {
     
     [ComImport()]
     [Guid("6CD1DF31-FCAC-45F7-9470-36F1423B5112")]
-    [TypeLibType(((short)(4160)))]
+    [TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual)]
     [DefaultMember("Value")]
     public interface OPCItem {
         
@@ -154,7 +154,7 @@ namespace TalneFen {
     
     [ComImport()]
     [Guid("8A360CA7-F8D5-4A92-AB3C-D5DD4BF630F4")]
-    [TypeLibType(((short)(4160)))]
+    [TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual)]
     [DefaultMember("Item")]
     public interface OPCItems : IEnumerable {
         
@@ -213,7 +213,7 @@ namespace TalneFen {
         /// wraps the server's IEnumVARIANT so that a foreach over this collection works from .NET.
         /// </summary>
         [MethodImpl(MethodImplOptions.InternalCall)]
-        [TypeLibFunc(((short)(1)))]
+        [TypeLibFunc(TypeLibFuncFlags.FRestricted)]
         [return: MarshalAs(UnmanagedType.CustomMarshaler, MarshalType="System.Runtime.InteropServices.CustomMarshalers.EnumeratorToEnumVariantMarshaler, CustomMarshal" +
             "ers, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")]
         [DispId(-4)]
@@ -367,7 +367,7 @@ namespace TalneFen {
     [Guid("2A1B069C-BC3D-41AD-B73C-1161A8578A8D")]
     [ComSourceInterfaces("TalneFen.DIOPCServerEvent\0\0")]
     [ClassInterface(ClassInterfaceType.None)]
-    [TypeLibType(((short)(2)))]
+    [TypeLibType(TypeLibTypeFlags.FCanCreate)]
     [DefaultMember("OPCGroups")]
     public partial class OPCServerClass : IOPCAutoServer, OPCServer, DIOPCServerEvent_Event {
         

@@ -23,7 +23,7 @@ namespace TalneFen
     /// Dispatch-based interface; the DispIds, not the member order, select the server call, so
     /// renumbering any of them breaks late binding.
     /// </summary>
-    [ComImport, TypeLibType((short)0x1040), Guid("E79CC822-741F-4D1E-974E-1CE76B155FD6")]
+    [ComImport, TypeLibType(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FDual), Guid("E79CC822-741F-4D1E-974E-1CE76B155FD6")]
     public interface OPCBrowser : IEnumerable
     {
         [DispId(0x60010000)]

@@ -19,29 +19,10 @@ namespace TalneFen
       /// </summary>
       private void Init()
       {
-         System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp = null;
-         System.Guid tmpGuid = new System.Guid(new byte[]
-         {
-            159,
-            46,
-            117,
-            159,
-            9,
-            229,
-            95,
-            75,
-            182,
-            7,
-            180,
-            254,
-            71,
-            129,
-            217,
-            155
-         });
-         // The 16 bytes give the id of the outgoing interface to connect to. If the container does
+         System.Guid tmpGuid = typeof(DIOPCGroupEvent).GUID;
+         // tmpGuid is the id of the outgoing interface to connect to. If the container does
          // not offer it, FindConnectionPoint throws a COMException and no list is created.
-         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out tmp); m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint)tmp;
+         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out m_ConnectionPoint);
          m_aEventSinkHelpers = new System.Collections.ArrayList();
       }
 
@@ -282,9 +263,9 @@ namespace TalneFen
       /// No connection is made here; it is deferred to the first add. The cast throws
       /// InvalidCastException if the object is not a connection point container.
       /// </summary>
-      public DIOPCGroupEvent_EventProvider(object connectionPoint)
+      public DIOPCGroupEvent_EventProvider(object connectionPointContainer)
       {
-         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPoint);
+         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPointContainer);
       }
 
       public void Dispose()
@@ -307,28 +288,9 @@ namespace TalneFen
 
       private void Init()
       {
-         System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp = null;
-         System.Guid tmpGuid = new System.Guid(new byte[]
-         {
-            128,
-            21,
-            172,
-            171,
-            174,
-            44,
-            156,
-            70,
-            179,
-            94,
-            226,
-            186,
-            183,
-            221,
-            217,
-            25
-         });
+         System.Guid tmpGuid = typeof(DIOPCServerEvent).GUID;
          // Throws a COMException if the container has no connection point for this id.
-         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out tmp); m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint)tmp;
+         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out m_ConnectionPoint);
          m_aEventSinkHelpers = new System.Collections.ArrayList();
       }
 
@@ -388,9 +350,9 @@ namespace TalneFen
          }
       }
 
-      public DIOPCServerEvent_EventProvider(object connectionPoint)
+      public DIOPCServerEvent_EventProvider(object connectionPointContainer)
       {
-         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPoint);
+         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPointContainer);
       }
 
       public void Dispose()
@@ -412,27 +374,8 @@ namespace TalneFen
 
       private void Init()
       {
-         System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp = null;
-         System.Guid tmpGuid = new System.Guid(new byte[]
-         {
-            11,
-            232,
-            1,
-            120,
-            91,
-            63,
-            101,
-            79,
-            154,
-            200,
-            44,
-            80,
-            33,
-            61,
-            110,
-            19
-         });
-         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out tmp); m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint)tmp;
+         System.Guid tmpGuid = typeof(DIOPCGroupsEvent).GUID;
+         m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out m_ConnectionPoint);
          m_aEventSinkHelpers = new System.Collections.ArrayList();
       }
 
@@ -492,9 +435,9 @@ namespace TalneFen
          }
       }
 
-      public DIOPCGroupsEvent_EventProvider(object connectionPoint)
+      public DIOPCGroupsEvent_EventProvider(object connectionPointContainer)
       {
-         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPoint);
+         m_ConnectionPointContainer = ((System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)connectionPointContainer);
       }
 
       public void Dispose()
