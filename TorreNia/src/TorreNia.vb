@@ -26,7 +26,7 @@ Public Class TorreNia
                 Dim strRecId As String = String.Empty
                 Try
                     If strCustPara.Contains("|") = True Then
-                        strRecId = strCustPara.Split("|")(1).ToString.Trim
+                        strRecId = strCustPara.Split("|")(1).Trim
                         'arrange recipe in proper process
                         Sourcedt = Rename_DataTable_ColumnName(Sourcedt, "T")
                         strColumnName = "TId_" + strColumnName.Replace("[", "").Replace("]", "") 'Add "TId_" to coulmn name 
@@ -170,7 +170,6 @@ Public Class TorreNia
                                     dt.ImportRow(dr) 'take phase change record
                                     ' A missing after-row leaves dr Nothing, so the index already
                                     ' set by GetProcessRecord stands.
-                                    If dr IsNot Nothing Then dr = Nothing
                                     dr = GetIntervalRecord(Sourcedt, strColumnName.Split("|")(1).Split(",")(2), Sourcedt.Rows.IndexOf(drPhaseRecord))
                                     If dr IsNot Nothing Then dt.ImportRow(dr) 'take 1 sec after record of phase change record
                                     'condition to identify if record is communication fail record
@@ -590,7 +589,7 @@ Public Class TorreNia
                             ' Example: intLoop 2 of 8 pairs reports 25 percent.
                             UpdateProgressBar(intLoop, strTagValue.Split(",").Length, objBackgroundWorker)
                             Try
-                                strBadQuality = strTagValue.Split(",")(intLoop).ToString
+                                strBadQuality = strTagValue.Split(",")(intLoop)
                                 If dtAlarmEventDetailsTable IsNot Nothing Then dtAlarmEventDetailsTable = Nothing
                                 dtAlarmEventDetailsTable = dtValueTable.Select("TagConfigId='" & strBadQuality.Split("@")(0) & "' AND Value='" & strBadQuality.Split("@")(1) & "'").CopyToDataTable
                                 If dtAlarmEventDetailsTable IsNot Nothing AndAlso dtAlarmEventDetailsTable.Rows.Count > 0 Then 'Remove Tagdetails for which alarm is not configured
@@ -696,13 +695,13 @@ Public Class TorreNia
         Try
             If strRenameType = "T" Then
                 For intClmnCount As Integer = 1 To dt.Columns.Count - 1
-                    dt.Columns(intClmnCount).ColumnName = "TId_" & dt.Columns(intClmnCount).ColumnName.Replace("[", String.Empty).Replace("]", String.Empty).ToString
+                    dt.Columns(intClmnCount).ColumnName = "TId_" & dt.Columns(intClmnCount).ColumnName.Replace("[", String.Empty).Replace("]", String.Empty)
                 Next
             ElseIf strRenameType = "A" Then
                 For intClmnCount As Integer = 1 To dt.Columns.Count - 1
                     ' Appends "]" to every name, so apply "A" only to tables renamed with "T"; a
                     ' plain "Flow" would become "Flow]".
-                    dt.Columns(intClmnCount).ColumnName = dt.Columns(intClmnCount).ColumnName.Replace("TId_", "[") & "]".ToString
+                    dt.Columns(intClmnCount).ColumnName = dt.Columns(intClmnCount).ColumnName.Replace("TId_", "[") & "]"
                 Next
             End If
         Catch ex As Exception
@@ -735,7 +734,7 @@ Public Class TorreNia
         Dim strColumnName As String = String.Empty
         If TempDataTable IsNot Nothing Then TempDataTable = Nothing
         For intLoop As Integer = 0 To strInputArray.Length - 1
-            strQuery = "UnitId=" & Val(dtReportFormDataTable.Rows(0)("Sub_UnitId")) & " AND ReportId=" & dtReportFormDataTable.Rows(0)("ReportId") & " AND TagConfigId IN (" & strInputArray(intLoop).Split("|")(1).ToString & ")"
+            strQuery = "UnitId=" & Val(dtReportFormDataTable.Rows(0)("Sub_UnitId")) & " AND ReportId=" & dtReportFormDataTable.Rows(0)("ReportId") & " AND TagConfigId IN (" & strInputArray(intLoop).Split("|")(1) & ")"
             Try
                 TempDataTable = dtControlTag.Select(strQuery).CopyToDataTable
                 If TempDataTable IsNot Nothing AndAlso TempDataTable.Rows.Count > 0 Then
