@@ -18,7 +18,6 @@ Public NotInheritable Class CSV_Schedular
     Private MyDataTable As DataTable
     Dim objFiles() As String
     Dim strFilePath As String
-    Dim st
     Dim intColLoopIndex As Integer
     Dim strLastLogDatetime As String
     Dim strRowLogDatetime As String
@@ -28,7 +27,7 @@ Public NotInheritable Class CSV_Schedular
         UpdateScheduleLog("CSV SCHEDULE LOADED: " & TranslateDateTime(Now), FileName)
         Try
             For Each Parameter As String In My.Application.CommandLineArgs
-                strArgumentsParameter = Parameter.ToString
+                strArgumentsParameter = Parameter
                 tmrLoad.Enabled = True
                 Exit For
             Next
@@ -100,7 +99,7 @@ Public NotInheritable Class CSV_Schedular
 
                 MyCSVDataTable = CSVToDataTable(Application.StartupPath & "\CSV_FILE\" & IO.Path.GetFileName(file.ToUpper), MySource_Config_DataTable.Rows(0)("CSV_Separator"), 0)
                 If MyCSVDataTable Is Nothing Then
-                    UpdateScheduleLog(file.ToString & " UNABLE TO READ", FileName)
+                    UpdateScheduleLog(file & " UNABLE TO READ", FileName)
                     If MyDataTable IsNot Nothing Then MyDataTable.Dispose()
                     If MyCSVLogData IsNot Nothing Then MyCSVLogData.Dispose()
                     If MyCSVDataTable IsNot Nothing Then MyCSVDataTable.Dispose()
@@ -113,7 +112,7 @@ Public NotInheritable Class CSV_Schedular
                         strQuery = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString & " > '" & TranslateDateTime(strLastLogDatetime) & "'"
                         MyCSVLogData = MyCSVDataTable.Select(strQuery).CopyToDataTable()
                     Catch ex As Exception
-                        UpdateScheduleLog(file.ToString & vbNewLine & ex.Message, FileName)
+                        UpdateScheduleLog(file & vbNewLine & ex.Message, FileName)
                         If MyDataTable IsNot Nothing Then MyDataTable.Dispose()
                         If MyCSVLogData IsNot Nothing Then MyCSVLogData.Dispose()
                         If MyCSVDataTable IsNot Nothing Then MyCSVDataTable.Dispose()
@@ -155,7 +154,7 @@ Public NotInheritable Class CSV_Schedular
                             strStep = intColLoopIndex
                             Try
                                 If strValueString <> String.Empty Then strValueString = strValueString & ","
-                                If MyCSVLogData.Columns(intColLoopIndex).ColumnName.ToString = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString Then
+                                If MyCSVLogData.Columns(intColLoopIndex).ColumnName = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString Then
                                     If Date.TryParseExact(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex), "dd/MM/yyyy HH:mm:ss", CultureInfo.CurrentCulture, DateTimeStyles.None, MyCSVDateTime) Then
                                         strStep = strStep & "-1"
                                         MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex) = MyCSVDateTime.ToString("yyyy-MM-dd HH:mm:ss")
@@ -228,7 +227,7 @@ NextDataLogRow:
             reader = New IO.StreamReader(responseStream)
 
             While Not reader.EndOfStream
-                names.Add(reader.ReadLine().ToString())
+                names.Add(reader.ReadLine())
             End While
         Catch e As Exception
             response?.Dispose()

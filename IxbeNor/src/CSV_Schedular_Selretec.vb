@@ -20,7 +20,6 @@ Public Class CSV_Schedular_Selretec
     Dim MyDataTable As DataTable
     Dim objFiles() As String
     Dim strFilePath As String
-    Dim st
     Dim intColLoopIndex As Integer
     Dim strLastLogDatetime As String
     Dim strRowLogDatetime As String
@@ -60,41 +59,41 @@ Public Class CSV_Schedular_Selretec
             UpdateScheduleLog("UNABLE TO FIND RECORDS FOR Source_Config_Files", FileName)
             End
         End If
-        For intFiledIndex = 0 To MySource_Config_Files_DataTable.Rows.Count - 1
+        For intFileIndex = 0 To MySource_Config_Files_DataTable.Rows.Count - 1
             Dim credentials As System.Net.NetworkCredential
-            If Not MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() = String.Empty Then
-                credentials = New System.Net.NetworkCredential(MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_UserName").ToString(), MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_Password").ToString())
+            If Not MySource_Config_Files_DataTable.Rows(intFileIndex)("FTP_URL").ToString() = String.Empty Then
+                credentials = New System.Net.NetworkCredential(MySource_Config_Files_DataTable.Rows(intFileIndex)("FTP_UserName").ToString(), MySource_Config_Files_DataTable.Rows(intFileIndex)("FTP_Password").ToString())
                 Try
-                    If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString()) Then
-                        IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString())
+                    If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString()) Then
+                        IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString())
                     End If
                 Catch ex As Exception
                     Exit Try
                 End Try
-                DownloadFtpDirectory(MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() & MySource_Config_Files_DataTable.Rows(intFiledIndex)("FilePath").ToString(), credentials, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString())
-                objFiles = IO.Directory.GetFiles(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString())
+                DownloadFtpDirectory(MySource_Config_Files_DataTable.Rows(intFileIndex)("FTP_URL").ToString() & MySource_Config_Files_DataTable.Rows(intFileIndex)("FilePath").ToString(), credentials, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString())
+                objFiles = IO.Directory.GetFiles(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString())
             Else
-                strFilePath = MySource_Config_Files_DataTable.Rows(intFiledIndex)("FilePath")
+                strFilePath = MySource_Config_Files_DataTable.Rows(intFileIndex)("FilePath")
                 If Not IO.Directory.Exists(strFilePath) Then
                     UpdateScheduleLog(strFilePath & " FOLDER NOT FOUND", FileName)
                     Continue For
                 End If
-                objFiles = IO.Directory.GetFiles(MySource_Config_Files_DataTable.Rows(intFiledIndex)("FilePath"))
+                objFiles = IO.Directory.GetFiles(MySource_Config_Files_DataTable.Rows(intFileIndex)("FilePath"))
             End If
             Array.Sort(objFiles, StringComparer.OrdinalIgnoreCase)
-            For Each st As String In objFiles
-                If MySource_Config_Files_DataTable.Rows(intFiledIndex)("FTP_URL").ToString() = String.Empty Then
+            For Each file As String In objFiles
+                If MySource_Config_Files_DataTable.Rows(intFileIndex)("FTP_URL").ToString() = String.Empty Then
                     Try
-                        If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString()) Then
-                            IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString())
+                        If Not IO.Directory.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString()) Then
+                            IO.Directory.CreateDirectory(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString())
                         End If
-                        If IO.File.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper())) Then
-                            IO.File.Delete(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()))
+                        If IO.File.Exists(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(file.ToUpper())) Then
+                            IO.File.Delete(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(file.ToUpper()))
                         End If
                         If MySource_Config_DataTable.Rows(0)("SourceFileAction").ToString = "M" Then
-                            IO.File.Move(st, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()))
+                            IO.File.Move(file, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(file.ToUpper()))
                         Else
-                            IO.File.Copy(st, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()), True)
+                            IO.File.Copy(file, Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(file.ToUpper()), True)
                         End If
                     Catch ex As Exception
                         UpdateScheduleLog(strFilePath & " UNABLE TO MOVE:- " & ex.Message, FileName)
@@ -103,15 +102,15 @@ Public Class CSV_Schedular_Selretec
                     End Try
 
                 End If
-                MyCSVDataTable = CSVToDataTable(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(st.ToUpper()), MySource_Config_DataTable.Rows(0)("CSV_Separator"), 0)
+                MyCSVDataTable = CSVToDataTable(Application.StartupPath & "\CSV_FILE\" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId").ToString() & "\" & IO.Path.GetFileName(file.ToUpper()), MySource_Config_DataTable.Rows(0)("CSV_Separator"), 0)
                 If MyCSVDataTable Is Nothing Then
-                    UpdateScheduleLog(st.ToString() & " UNABLE TO READ", FileName)
+                    UpdateScheduleLog(file & " UNABLE TO READ", FileName)
                     If Not MyDataTable Is Nothing Then MyDataTable.Dispose()
                     If Not MyCSVLogData Is Nothing Then MyCSVLogData.Dispose()
                     If Not MyCSVDataTable Is Nothing Then MyCSVDataTable.Dispose()
                     Continue For
                 End If
-                strLastLogDatetime = MySource_Config_Files_DataTable.Rows(intFiledIndex)("LastDataLogDateTime") & ""
+                strLastLogDatetime = MySource_Config_Files_DataTable.Rows(intFileIndex)("LastDataLogDateTime") & ""
                 UpdateScheduleLog(strLastLogDatetime, FileName)
                 If Not strLastLogDatetime = String.Empty Then
                     Try
@@ -119,7 +118,7 @@ Public Class CSV_Schedular_Selretec
                         strQuery = "LogDateTime > '" & TranslateDateTime(strLastLogDatetime) & "'"
                         MyCSVLogData = MyCustomCSVDataTable.Select(strQuery).CopyToDataTable()
                     Catch ex As Exception
-                        UpdateScheduleLog(st.ToString() & vbCrLf & ex.Message, FileName)
+                        UpdateScheduleLog(file & vbCrLf & ex.Message, FileName)
                         If Not MyDataTable Is Nothing Then MyDataTable.Dispose()
                         If Not MyCSVLogData Is Nothing Then MyCSVLogData.Dispose()
                         If Not MyCSVDataTable Is Nothing Then MyCSVDataTable.Dispose()
@@ -162,7 +161,7 @@ Public Class CSV_Schedular_Selretec
                                 If Not intColLoopIndex = MyCSVLogData.Columns.Count - 1 Then
                                     If Not strValueString = String.Empty Then strValueString = strValueString & ","
                                 End If
-                                If MyCSVLogData.Columns(intColLoopIndex).ColumnName.ToString() = "LogDateTime" Then
+                                If MyCSVLogData.Columns(intColLoopIndex).ColumnName = "LogDateTime" Then
                                     If DateTime.TryParseExact(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex), "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.None, MyCSVDateTime) Then
                                         strStep = strStep & "-1"
                                         MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex) = MyCSVDateTime.ToString("yyyy-MM-dd HH:mm:ss")
@@ -174,7 +173,7 @@ Public Class CSV_Schedular_Selretec
                                     End If
                                     strRowLogDatetime = TranslateDateTime(ReplaceStr1(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex).ToString.Trim))
                                     strStep = strStep & "-2-1-" & strRowLogDatetime
-                                ElseIf MyCSVLogData.Columns(intColLoopIndex).ColumnName.ToString() = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString() Then
+                                ElseIf MyCSVLogData.Columns(intColLoopIndex).ColumnName = MySource_Config_DataTable.Rows(0)("DateTimeCol").ToString() Then
                                     If DateTime.TryParseExact(MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex), "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.None, MyCSVDateTime) Then
                                         strStep = strStep & "-1"
                                         MyCSVLogData.Rows(intDataLogLoopIndex)(intColLoopIndex) = MyCSVDateTime.ToString("yyyy-MM-dd HH:mm:ss")
@@ -198,10 +197,10 @@ Public Class CSV_Schedular_Selretec
                         Next
                         If blnSkipRow Then Exit Try
                         strStep = strStep & "-4-"
-                        If MySource_Config_Files_DataTable.Rows(intFiledIndex)("UnitId") & "" = String.Empty Then
+                        If MySource_Config_Files_DataTable.Rows(intFileIndex)("UnitId") & "" = String.Empty Then
                             strValueString = " VALUES (''," & strValueString & ")"
                         Else
-                            strValueString = " VALUES ('" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("UnitId") & "'," & strValueString & ")"
+                            strValueString = " VALUES ('" & MySource_Config_Files_DataTable.Rows(intFileIndex)("UnitId") & "'," & strValueString & ")"
                         End If
                         strStep = strStep & "-5-"
                         strQuery = strColString & strValueString
@@ -215,9 +214,9 @@ Public Class CSV_Schedular_Selretec
                         UpdateScheduleLog("DATA LOG LOOP " & strStep & vbCrLf & strQuery & vbCrLf & ex.Message, FileName)
                     End Try
                 Next
-                strQuery = "Update Source_Config_Files SET LastDataLogDateTime='" & strLastLogDatetime & "' WHERE SourceFileId=" & MySource_Config_Files_DataTable.Rows(intFiledIndex)("SourceFileId")
+                strQuery = "Update Source_Config_Files SET LastDataLogDateTime='" & strLastLogDatetime & "' WHERE SourceFileId=" & MySource_Config_Files_DataTable.Rows(intFileIndex)("SourceFileId")
                 UpdateSQLLiteTabelQuery(strQuery, strConfigDBName, False)
-                MySource_Config_Files_DataTable.Rows(intFiledIndex)("LastDataLogDateTime") = strLastLogDatetime
+                MySource_Config_Files_DataTable.Rows(intFileIndex)("LastDataLogDateTime") = strLastLogDatetime
             Next
             If Not MyDataTable Is Nothing Then MyDataTable.Dispose()
             If Not MyCSVLogData Is Nothing Then MyCSVLogData.Dispose()
@@ -244,7 +243,7 @@ Public Class CSV_Schedular_Selretec
             responseStream = response.GetResponseStream()
             listReader = New System.IO.StreamReader(responseStream)
             While Not listReader.EndOfStream
-                ftpFilePath = listReader.ReadLine().ToString()
+                ftpFilePath = listReader.ReadLine()
                 lines.Add(ftpFilePath)
             End While
         Catch ex As Exception
@@ -300,10 +299,10 @@ Public Class CSV_Schedular_Selretec
                 objClonedDataTable.Columns.Add("LogDateTime", GetType(String))
                 objClonedDataTable.AcceptChanges()
                 For Each objRow In objClonedDataTable.Rows
-                    If Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName.ToString()), " ").Length > 1 Then
-                        objRow("LogDateTime") = TranslateDateTime(Split(objRow(objClonedDataTable.Columns.Item(0).ColumnName.ToString()), " ")(0) & " " & Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName.ToString()), " ")(1))
+                    If Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName), " ").Length > 1 Then
+                        objRow("LogDateTime") = TranslateDateTime(Split(objRow(objClonedDataTable.Columns.Item(0).ColumnName), " ")(0) & " " & Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName), " ")(1))
                     Else
-                        objRow("LogDateTime") = TranslateDateTime(Split(objRow(objClonedDataTable.Columns.Item(0).ColumnName.ToString()), " ")(0) & " " & Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName.ToString()), " ")(0))
+                        objRow("LogDateTime") = TranslateDateTime(Split(objRow(objClonedDataTable.Columns.Item(0).ColumnName), " ")(0) & " " & Split(objRow(objClonedDataTable.Columns.Item(1).ColumnName), " ")(0))
                     End If
                 Next
                 objClonedDataTable.AcceptChanges()

@@ -64,8 +64,8 @@ Public NotInheritable Class Report_Schedule
             strArgumentsParameter = Nothing
             ' Only the first command-line argument is used. The work starts from the timer, so it
             ' begins after the form has loaded.
-            For Each strArguments As String In My.Application.CommandLineArgs
-                strArgumentsParameter = strArguments.ToString
+            For Each strArgument As String In My.Application.CommandLineArgs
+                strArgumentsParameter = strArgument
                 tmrLoad.Enabled = True
                 Exit For
             Next
@@ -283,7 +283,7 @@ Public NotInheritable Class Report_Schedule
     ''' For each report id, this loads the report definition into the shared tables, fills the
     ''' parameter row, creates the report and saves it.
     ''' </summary>
-    Private Sub GenerateReport(strFromDateTime As String, strToDateTIme As String, MyDataRow As DataRow)
+    Private Sub GenerateReport(strFromDateTime As String, strToDateTime As String, MyDataRow As DataRow)
         For intReportLoop As Integer = 0 To strReportIds.Length - 1
             Reports_DT = GetSQLiteDataTable("SELECT * FROM Reports where ReportId=" & strReportIds(intReportLoop), strConfigDBName, True)
             Reports_Tables_DT = GetSQLiteDataTable("SELECT * FROM Reports_Tables where ReportId=" & strReportIds(intReportLoop), strConfigDBName, True)
@@ -302,7 +302,7 @@ Public NotInheritable Class Report_Schedule
                 End If
             End If
             ReportFormDataTable.Rows(0)("FromDateTime") = TranslateDateTime(strFromDateTime)
-            ReportFormDataTable.Rows(0)("ToDateTime") = TranslateDateTime(strToDateTIme)
+            ReportFormDataTable.Rows(0)("ToDateTime") = TranslateDateTime(strToDateTime)
             ReportFormDataTable.Rows(0)("ReportId") = strReportIds(intReportLoop)
             ReportFormDataTable.Rows(0)("ReportType") = Reports_DT.Rows(0)("ReportType").ToString
             ReportFormDataTable.Rows(0)("ReportTypeTitle") = Reports_Modules_DT.Rows(0)("ModuleName") & ""
@@ -384,7 +384,7 @@ Public NotInheritable Class Report_Schedule
                             ReportFormDataTable.Rows(0)("ShiftId") = MyDataRow("ShiftId")
                             ReportFormDataTable.Rows(0)("ShiftName") = MyDataRow("ShiftName")
                             ReportFormDataTable.Rows(0)("ShiftStartTime") = strFromDateTime
-                            ReportFormDataTable.Rows(0)("ShiftEndTime") = strToDateTIme
+                            ReportFormDataTable.Rows(0)("ShiftEndTime") = strToDateTime
                         End If
                     Catch ex As Exception
                     End Try
@@ -458,7 +458,7 @@ Public NotInheritable Class Report_Schedule
                         ReportFormDataTable.Rows(0)("ShiftId") = MyDataRow("ShiftId")
                         ReportFormDataTable.Rows(0)("ShiftName") = MyDataRow("ShiftName")
                         ReportFormDataTable.Rows(0)("ShiftStartTime") = strFromDateTime
-                        ReportFormDataTable.Rows(0)("ShiftEndTime") = strToDateTIme
+                        ReportFormDataTable.Rows(0)("ShiftEndTime") = strToDateTime
                     End If
                 Catch ex As Exception
                 End Try
@@ -708,7 +708,7 @@ Public NotInheritable Class Report_Schedule
                     If Reports_Schedule_DT.Rows(0)("ReportType") = "DB" AndAlso Reports_Schedule_DT.Rows(0)("CustomFunction") & "" <> String.Empty Then
                         ' A second command-line value of "M" selects the message text passed to
                         ' clsBackup_Custom. The object is created and not kept.
-                        If strArguments.Length > 1 AndAlso strArguments(1).ToString.ToUpper = "M" Then
+                        If strArguments.Length > 1 AndAlso strArguments(1).ToUpper = "M" Then
                             Dim objBackup_Custom As New clsBackup_Custom(CStr(Reports_Schedule_DT.Rows(0)("CustomFunction")), "Database Backup Completed Successfully.", strSQlConnectionString)
                         Else
                             Dim objBackup_Custom As New clsBackup_Custom(CStr(Reports_Schedule_DT.Rows(0)("CustomFunction")), "Daily Database Backup Completed Successfully.", strSQlConnectionString)
@@ -764,11 +764,11 @@ Public NotInheritable Class Report_Schedule
             If strScheduleType = "D" Or strScheduleType = "W" Then
                 ' Only the single file stamped two periods back (two days, or two weeks) is
                 ' deleted. Older stamps are never checked, so a missed run leaves that file in place.
-                strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Day, If(strScheduleType = "W", -14, -2), Now())), "DDMMYYYY")
+                strFileDate = TranslateDate(DateAdd(DateInterval.Day, If(strScheduleType = "W", -14, -2), Now()), "DDMMYYYY")
             ElseIf strScheduleType = "M" Then
-                strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Month, -2, Now())), "MMYYYY")
+                strFileDate = TranslateDate(DateAdd(DateInterval.Month, -2, Now()), "MMYYYY")
             ElseIf strScheduleType = "Y" Then
-                strFileDate = TranslateDate(Convert.ToDateTime(DateAdd(DateInterval.Year, -2, Now())), "YYYY")
+                strFileDate = TranslateDate(DateAdd(DateInterval.Year, -2, Now()), "YYYY")
             End If
             strFilePath = strFolderPath & "\" & strDBFileName & "_" & strFileDate & ".bak"
             If File.Exists(strFilePath) Then

@@ -72,8 +72,6 @@ Public NotInheritable Class SplashScreen
         Dim objThis As Process = Process.GetCurrentProcess
         Dim objAll() As Process = Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)
 
-        objAll.OrderBy(Function(x) x.StartTime)
-
         If objAll.Length > 1 Then
             For Each instance As Process In objAll
                 Try
@@ -107,7 +105,7 @@ Public NotInheritable Class SplashScreen
         WHERE R.ReportId=" & intReportId
         strSQLQuery &= " AND ReportSection='DS' AND RowNo=0 AND ColumnNo > 0 ANd TableType='SUT' AND RTCC.ControlType=380 Order By ColumnNo"
 
-        Dim dtColumnNo0 As Object = GetSQLiteDataTable(strSQLQuery, strConfigDBName, True)
+        Dim dtColumnNo0 As DataTable = GetSQLiteDataTable(strSQLQuery, strConfigDBName, True)
 
         strSQLQuery = "SELECT RTCCT.*,ReportSection,R.UnitId as UnitIds,RT.*,RowNo,ColumnNo FROM 
         Reports_Tables_Cells_Controls RTCC
