@@ -20,7 +20,7 @@ Public Class Barcodes
             Dim numXpos As Integer
             Dim numCycle As Integer
             Dim intI As Integer
-            Dim graph As Pen
+            Dim pen As Pen
             Dim font As Font
             Dim brush As SolidBrush
             Dim outputPosX As Single
@@ -28,7 +28,7 @@ Public Class Barcodes
             Dim stringFormat As StringFormat
             Dim scaleFact As Single
             Dim ImageWidth As Integer
-            Dim ImageHeigth As Integer
+            Dim ImageHeight As Integer
 
             If Code = "" Then
                 MessageBox.Show("Incorrect code", "Error")
@@ -57,15 +57,15 @@ Public Class Barcodes
             ' Every character, including both "*", gets 16 one-unit columns. For example, "AB"
             ' becomes "*AB*", which is 4 * 16 * 4 = 256 pixels wide and 58 * 4 = 232 pixels high.
             ImageWidth = Code.Length * 16 * scaleFact
-            ImageHeigth = 58 * scaleFact
+            ImageHeight = 58 * scaleFact
 
-            bmpImage = New Bitmap(ImageWidth, ImageHeigth)
+            bmpImage = New Bitmap(ImageWidth, ImageHeight)
             grPicture = Graphics.FromImage(bmpImage)
             ' All drawing below uses unscaled units: each bar is 1 unit wide and 58 high, scaled
             ' by 4 into pixels.
             grPicture.ScaleTransform(scaleFact, scaleFact)
 
-            graph = New Pen(Color.Black, 1)
+            pen = New Pen(Color.Black, 1)
 
             'Fonts
             font = New Font("Arial", 8)
@@ -93,7 +93,7 @@ Public Class Barcodes
                     For intJ As Short = 15 To 0 Step -1
                         If (numCycle >= 2 ^ intJ) Then
                             'Black
-                            grPicture.DrawLine(graph, numXpos, 0, numXpos, 58)
+                            grPicture.DrawLine(pen, numXpos, 0, numXpos, 58)
                             numCycle -= 2 ^ intJ
                         End If
                         numXpos += 1
@@ -103,7 +103,7 @@ Public Class Barcodes
             Next
 
             grPicture.Dispose()
-            graph.Dispose()
+            pen.Dispose()
             font.Dispose()
             brush.Dispose()
             stringFormat.Dispose()
@@ -247,14 +247,14 @@ Public Class Barcodes
             Dim numXPos As Integer
             Dim intControlCode As Integer
             Dim intI As Integer
-            Dim graph As Pen
+            Dim pen As Pen
             Dim font As Font
             Dim brush As SolidBrush
             Dim outputPosX As Single
             Dim stringFormat As StringFormat
             Dim scaleFact As Single
             Dim ImageWidth As Integer
-            Dim ImageHeigth As Integer
+            Dim ImageHeight As Integer
 
             'Quick controls
             If Code = "" Then Throw New Exception("Le code est incorrect")
@@ -286,14 +286,14 @@ Public Class Barcodes
             ' One pixel column per module before scaling. For "AB": 11 + 22 + 11 + 13 = 57
             ' modules, which gives 228 pixels.
             ImageWidth = strBinaryCode.Length * scaleFact
-            ImageHeigth = 58 * scaleFact
+            ImageHeight = 58 * scaleFact
 
-            bmpImage = New Bitmap(ImageWidth, ImageHeigth)
+            bmpImage = New Bitmap(ImageWidth, ImageHeight)
             grPicture = Graphics.FromImage(bmpImage)
             grPicture.ScaleTransform(scaleFact, scaleFact)
 
             'Définition des outils
-            graph = New Pen(Color.Black, 1)
+            pen = New Pen(Color.Black, 1)
 
 
             'Fonts
@@ -312,7 +312,7 @@ Public Class Barcodes
                     If (strBinaryCode(intI) = "1") Then
                         '(xD1; yD1; xD2; yD2) = Coordinates where to begin and finish to draw the line
                         ' xD1 strated will thus be assumed that they are equal for xD2...
-                        grPicture.DrawLine(graph, numXPos, 0, numXPos, 58)
+                        grPicture.DrawLine(pen, numXPos, 0, numXPos, 58)
                     End If
                     'The position advance of a pixel to draw
                     numXPos += 1
@@ -320,7 +320,7 @@ Public Class Barcodes
                 End Try
             Next
             grPicture.Dispose()
-            graph.Dispose()
+            pen.Dispose()
             font.Dispose()
             brush.Dispose()
             stringFormat.Dispose()
@@ -427,7 +427,7 @@ Public Class Barcodes
             grfx.Clear(Color.White)
 
             'On dessine les chiffres
-            grfx.DrawString(Code.Substring(0, 1), fnt, Brushes.Black, 8 - 4 - 2, 300)
+            grfx.DrawString(Code.Substring(0, 1), fnt, Brushes.Black, 2, 300)
             ' From here intOdd is reused as the x position in pixels, starting just past the first
             ' printed digit.
             intOdd = grfx.MeasureString(Code.Substring(0, 1), fnt).Width
@@ -437,10 +437,10 @@ Public Class Barcodes
 
 
             'On trace les barres
-            For I = 0 To CInt(bBare.Length - 1)
+            For I = 0 To bBare.Length - 1
                 'Chiffres
-                If I = 8 - 4 - 2 Then grfx.DrawString(Code.Substring(1, 6), fnt, Brushes.Black, CSng(intOdd), 300)
-                If I = 92 - 42 - 2 Then grfx.DrawString(Code.Substring(7, 5) + bCode(12).ToString, fnt, Brushes.Black, CSng(intOdd), 300)
+                If I = 2 Then grfx.DrawString(Code.Substring(1, 6), fnt, Brushes.Black, CSng(intOdd), 300)
+                If I = 48 Then grfx.DrawString(Code.Substring(7, 5) + bCode(12).ToString, fnt, Brushes.Black, CSng(intOdd), 300)
 
                 ' These are the 1 bits of the start, center and end guards, always 1 in getBits.
                 ' They are drawn 430 high so they reach past the digits at y = 300.

@@ -70,12 +70,12 @@ Public Class PrintReport
                 Dim dr As Integer
                 For dr = 0 To DT_Sort.Rows.Count - 1
                     Dim line As New LineData(i)
-                    Dim DT0 As DataTable
+                    Dim DT_Row As DataTable
                     ' Clone copies only the schema, so each detail line carries a one-row table
                     ' holding just its own row.
-                    DT0 = DT_Sort.Clone
-                    DT0.ImportRow(DT_Sort.Rows(dr))
-                    line.DT = DT0
+                    DT_Row = DT_Sort.Clone
+                    DT_Row.ImportRow(DT_Sort.Rows(dr))
+                    line.DT = DT_Row
                     LineList.Add(line)
                 Next
             Catch ex As Exception
@@ -127,21 +127,21 @@ Public Class PrintReport
                             End Select
                         Next
                         dv.RowFilter = RowFilter
-                        Dim DT_ref_2 As DataTable
-                        DT_ref_2 = dv.ToTable
+                        Dim DT_Group As DataTable
+                        DT_Group = dv.ToTable
                         Dim line As New LineData(i)
-                        line.DT = DT_ref_2
+                        line.DT = DT_Group
                         LineList.Add(line)
 
                         ' Recurses into the next inner section with only this group's rows.
                         ' Recursion ends at the detail section, which emits one line per row.
-                        Grouping(i + 1, DT_ref_2)
+                        Grouping(i + 1, DT_Group)
 
                         ' Footer sections mirror header sections around the middle index, so the
                         ' footer for group section i is MaxID - i. With MaxID 6, group header 2
                         ' pairs with footer 4.
                         line = New LineData(MaxID - i)
-                        line.DT = DT_ref_2
+                        line.DT = DT_Group
                         LineList.Add(line)
                     Next
                 End If
