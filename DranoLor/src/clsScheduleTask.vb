@@ -23,7 +23,7 @@ Public Class clsScheduleTask
     ''' <summary>
     ''' Create a task to be run on schedule
     ''' </summary>
-    Public Function CreateTask(ByVal strTaksType As String,
+    Public Function CreateTask(ByVal strTaskType As String,
                                ByVal strTaskName As String,
                                ByVal strDescription As String,
                                ByVal strArguments As String,
@@ -48,7 +48,7 @@ Public Class clsScheduleTask
             WriteErrorLogFile("2")
             ' The type codes are "D", "W" and "M". Any other value registers the task with no
             ' trigger, so it only runs when started by hand.
-            If strTaksType = "D" Then
+            If strTaskType = "D" Then
                 'Create a trigger which has this task to run daily
                 objDailyTriggers = New Microsoft.Win32.TaskScheduler.DailyTrigger(1)
                 ' Only the daily start boundary goes through TranslateDateTime. The weekly and
@@ -65,7 +65,7 @@ Public Class clsScheduleTask
                 End If
                 'Add the trigger into task definition
                 objTaskDefinition.Triggers.Add(objDailyTriggers)
-            ElseIf strTaksType = "W" Then
+            ElseIf strTaskType = "W" Then
                 'Create a trigger which has this task to run weekly
                 objWeeklyTrigger = New Microsoft.Win32.TaskScheduler.WeeklyTrigger(Microsoft.Win32.TaskScheduler.DaysOfTheWeek.Sunday, 1)
                 objWeeklyTrigger.StartBoundary = startDate
@@ -74,7 +74,7 @@ Public Class clsScheduleTask
                 objWeeklyTrigger.Enabled = enabled
                 'Add the trigger into task definition
                 objTaskDefinition.Triggers.Add(objWeeklyTrigger)
-            ElseIf strTaksType = "M" Then
+            ElseIf strTaskType = "M" Then
                 'Create a trigger which has this task to run monthly
                 objMonthlyTrigger = New Microsoft.Win32.TaskScheduler.MonthlyTrigger(1, Microsoft.Win32.TaskScheduler.MonthsOfTheYear.AllMonths)
                 objMonthlyTrigger.StartBoundary = startDate
@@ -119,7 +119,7 @@ Public Class clsScheduleTask
             WriteErrorLogFile("6")
             CreateTask = "1"
         Catch ex As Exception
-            CreateTask = ex.Message.ToString()
+            CreateTask = ex.Message
         Finally
             If objTaskDefinition IsNot Nothing Then objTaskDefinition.Dispose()
             If objWeeklyTrigger IsNot Nothing Then objWeeklyTrigger.Dispose()
@@ -130,7 +130,7 @@ Public Class clsScheduleTask
     ''' <summary>
     ''' Update schedule task
     ''' </summary>
-    Public Function UpdateTask(ByVal strTaksType As String,
+    Public Function UpdateTask(ByVal strTaskType As String,
                                ByVal strTaskName As String,
                                ByVal strDescription As String,
                                ByVal strArguments As String,
@@ -148,7 +148,7 @@ Public Class clsScheduleTask
                 ' Only triggers of the requested type are changed. If the task has no trigger of
                 ' that type, it is registered again unchanged.
                 For Each Trigger As Microsoft.Win32.TaskScheduler.Trigger In objTask.Definition.Triggers
-                    If strTaksType = "D" Then
+                    If strTaskType = "D" Then
                         If Trigger.TriggerType = Microsoft.Win32.TaskScheduler.TaskTriggerType.Daily Then
                             objDailyTriggers = CType(Trigger, Microsoft.Win32.TaskScheduler.DailyTrigger)
                             objDailyTriggers.StartBoundary = startDate
@@ -158,14 +158,14 @@ Public Class clsScheduleTask
                             If intRepetitionInterval > 0 Then objDailyTriggers.Repetition.Interval = TimeSpan.FromMinutes(intRepetitionInterval)
                             objDailyTriggers.DaysInterval = 1
                         End If
-                    ElseIf strTaksType = "W" Then
+                    ElseIf strTaskType = "W" Then
                         If Trigger.TriggerType = Microsoft.Win32.TaskScheduler.TaskTriggerType.Weekly Then
                             objWeeklyTrigger = CType(Trigger, Microsoft.Win32.TaskScheduler.WeeklyTrigger)
                             objWeeklyTrigger.StartBoundary = startDate
                             objWeeklyTrigger.DaysOfWeek = objDaysOfTheWeek
                             objWeeklyTrigger.Enabled = enabled
                         End If
-                    ElseIf strTaksType = "M" Then
+                    ElseIf strTaskType = "M" Then
                         If Trigger.TriggerType = Microsoft.Win32.TaskScheduler.TaskTriggerType.Monthly Then
                             objMonthlyTrigger = CType(Trigger, Microsoft.Win32.TaskScheduler.MonthlyTrigger)
                             objMonthlyTrigger.StartBoundary = startDate
@@ -273,7 +273,6 @@ Public Class clsScheduleTask
                 If objTrigger IsNot Nothing Then
                     If objTrigger.TriggerType = Microsoft.Win32.TaskScheduler.TaskTriggerType.Weekly Then
                         If objTrigger.Enabled Then
-                            Dim objWeeklyTrigger As Microsoft.Win32.TaskScheduler.WeeklyTrigger = CType(objTrigger, Microsoft.Win32.TaskScheduler.WeeklyTrigger)
                             ' The format gives the year, the abbreviated month followed by a
                             ' period, a two-digit day, the weekday name, "at" and the time on a
                             ' 24-hour clock.
@@ -410,7 +409,7 @@ Public Class CopySection
                 Else
                     ' All other values are written as quoted text with single quotes doubled. For
                     ' example, it's becomes 'it''s'. A column missing from drValueRow throws.
-                    strValueQuery &= "'" & Replace(drValueRow(strSplitTexts(e).ToString).ToString, "'", "''") & "',"
+                    strValueQuery &= "'" & Replace(drValueRow(strSplitTexts(e)).ToString, "'", "''") & "',"
                 End If
             Next
             strValueQuery = strValueQuery.TrimEnd(",")
