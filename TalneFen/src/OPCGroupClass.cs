@@ -20,7 +20,6 @@ namespace TalneFen
         public virtual extern event DIOPCGroupEvent_AsyncReadCompleteEventHandler AsyncReadComplete;
         public virtual extern event DIOPCGroupEvent_AsyncWriteCompleteEventHandler AsyncWriteComplete;
         public virtual extern event DIOPCGroupEvent_AsyncCancelCompleteEventHandler AsyncCancelComplete;
-        // Methods
         [MethodImpl(MethodImplOptions.InternalCall), DispId(0x60010014)]
         public virtual extern void SyncRead([In] short Source, [In] int NumItems, [In] ref Array  ServerHandles, [Out] out Array  Values, [Out] out Array  Errors, [MarshalAs(UnmanagedType.Struct), Optional, Out] out object Qualities, [MarshalAs(UnmanagedType.Struct), Optional, Out] out object TimeStamps);
         /// <summary>

@@ -18,7 +18,6 @@ namespace TalneFen
     public class OPCGroupsClass : IOPCGroups, OPCGroups, DIOPCGroupsEvent_Event, IEnumerable
     {
         public virtual extern event DIOPCGroupsEvent_GlobalDataChangeEventHandler GlobalDataChange;
-        // Methods
         [DispId(-4), MethodImpl(MethodImplOptions.InternalCall), TypeLibFunc(TypeLibFuncFlags.FRestricted)]
         [return: MarshalAs(UnmanagedType.CustomMarshaler, MarshalCookie="", MarshalType="System.Runtime.InteropServices.CustomMarshalers.EnumeratorToEnumVariantMarshaler, CustomMarshalers, Version=2.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a")]
         public virtual extern IEnumerator GetEnumerator();
