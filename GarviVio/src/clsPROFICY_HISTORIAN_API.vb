@@ -17,7 +17,7 @@ Public Class clsPROFICY_HISTORIAN_API
 
     Private strErrorMessage As String
 
-    Private ihuHandel As Integer = 0
+    Private ihuHandle As Integer = 0
 
     Dim Historian_DT As DataTable
     Dim dr As DataRow
@@ -41,7 +41,7 @@ Public Class clsPROFICY_HISTORIAN_API
         Try
             ' The handle is returned whether or not the connect succeeded. Callers test it
             ' with ihuIsServerConnected.
-            If IHUAPI.ihuConnect(strOPCServerName, strOPCUserName, strOPCPassword, ihuHandel) = ihuErrorCode.ihuOK Then
+            If IHUAPI.ihuConnect(strOPCServerName, strOPCUserName, strOPCPassword, ihuHandle) = ihuErrorCode.ihuOK Then
                 WriteErrorLogFile("PROFICY_HISTORIANServer GET CONNECTED.")
             End If
         Catch ex As Exception
@@ -52,13 +52,13 @@ Public Class clsPROFICY_HISTORIAN_API
             End If
             FuncEx = ex
         End Try
-        Return ihuHandel
+        Return ihuHandle
     End Function
 
     Function DisConnectPROFICY_HISTORIANServer(strOPCServerName As String, Optional blnMsgBoxAlert As Boolean = True, Optional ByRef FuncEx As Exception = Nothing) As Integer
         Try
-            If IHUAPI.ihuIsServerConnected(ihuHandel) = True Then
-                IHUAPI.ihuDisconnect(ihuHandel)
+            If IHUAPI.ihuIsServerConnected(ihuHandle) = True Then
+                IHUAPI.ihuDisconnect(ihuHandle)
             End If
         Catch ex As Exception
             If blnMsgBoxAlert = True Then
@@ -68,19 +68,19 @@ Public Class clsPROFICY_HISTORIAN_API
             End If
             FuncEx = ex
         End Try
-        Return ihuHandel
+        Return ihuHandle
     End Function
 #End Region
 
 #Region "READ AND WRITE TAG VALUE FORM PROFICY HISTORIAN SERVER"
 
-    Function ReadTagValue(MyTagDataTable As DataTable, dtpFromDate As String, dtpToDate As String, lngInterval As Long, ihuHandel As Integer, strDataPattern As String, objBackGroundWorker As BackgroundWorker, Optional blnMsgBoxAlert As Boolean = True, Optional ByRef FuncEx As Exception = Nothing) As DataTable
+    Function ReadTagValue(MyTagDataTable As DataTable, dtpFromDate As String, dtpToDate As String, lngInterval As Long, ihuHandle As Integer, strDataPattern As String, objBackGroundWorker As BackgroundWorker, Optional blnMsgBoxAlert As Boolean = True, Optional ByRef FuncEx As Exception = Nothing) As DataTable
         Try
 
             ' This check uses the handle parameter, but GetRawData and GetSampleData read
             ' through the class field set by ConnectPROFICY_HISTORIANServer. When not
             ' connected the function returns Nothing, not an empty table.
-            If IHUAPI.ihuIsServerConnected(ihuHandel) = False Then
+            If IHUAPI.ihuIsServerConnected(ihuHandle) = False Then
                 Exit Function
             End If
 
@@ -132,10 +132,10 @@ Public Class clsPROFICY_HISTORIAN_API
             dtTags.Columns.Add("TagIndex", GetType(String))
             dtTags.Columns.Add("TagName", GetType(String))
 
-            ihuHandel = ConnectPROFICY_HISTORIANServer(strServerName, strOPCUserName, strOPCPassword, blnMsgBoxAlert, FuncEx)
-            If IHUAPI.ihuIsServerConnected(ihuHandel) = True Then
+            ihuHandle = ConnectPROFICY_HISTORIANServer(strServerName, strOPCUserName, strOPCPassword, blnMsgBoxAlert, FuncEx)
+            If IHUAPI.ihuIsServerConnected(ihuHandle) = True Then
 
-                result = IHUAPI.ihuFetchTagCacheEx(ihuHandel, iTagCount)
+                result = IHUAPI.ihuFetchTagCacheEx(ihuHandle, iTagCount)
                 If result = ihuErrorCode.ihuOK Then
                     For iRow As Integer = 0 To iTagCount - 1
                         ' A failure reading one index is ignored so the rest of the tag cache
@@ -146,8 +146,8 @@ Public Class clsPROFICY_HISTORIAN_API
                             If tagName <> String.Empty Then
                                 dtTags.Rows.Add()
                                 ' TagIndex and TagName both hold the tag name.
-                                dtTags.Rows(dtTags.Rows.Count - 1)("TagIndex") = tagName.ToString
-                                dtTags.Rows(dtTags.Rows.Count - 1)("TagName") = tagName.ToString
+                                dtTags.Rows(dtTags.Rows.Count - 1)("TagIndex") = tagName
+                                dtTags.Rows(dtTags.Rows.Count - 1)("TagName") = tagName
                             End If
                         Catch ex As Exception
 
@@ -167,8 +167,8 @@ Public Class clsPROFICY_HISTORIAN_API
             FuncEx = ex
         Finally
             ' The disconnect runs in Finally so the session is closed even after an error.
-            If IHUAPI.ihuIsServerConnected(ihuHandel) = True Then
-                DisConnectPROFICY_HISTORIANServer(CStr(ihuHandel))
+            If IHUAPI.ihuIsServerConnected(ihuHandle) = True Then
+                DisConnectPROFICY_HISTORIANServer(CStr(ihuHandle))
             End If
         End Try
 
@@ -180,11 +180,11 @@ Public Class clsPROFICY_HISTORIAN_API
             For Each strTagName As String In tags
                 ' If no row matches this tag, lngTagConfigId keeps the value from the previous
                 ' tag or the previous call. A quote in the tag name is doubled for the filter.
-                dr = MyTagDataTable.Select("TagPath='" & strTagName.ToString.Replace("'", "''") & "'").FirstOrDefault()
+                dr = MyTagDataTable.Select("TagPath='" & strTagName.Replace("'", "''") & "'").FirstOrDefault()
                 If Not dr Is Nothing Then
                     lngTagConfigId = dr("TagConfigId")
                 End If
-                result = IHUAPI.ihuReadRawDataByTime(ihuHandel, strTagName, FromDate, ToDate, values)
+                result = IHUAPI.ihuReadRawDataByTime(ihuHandle, strTagName, FromDate, ToDate, values)
 
                 If values IsNot Nothing Then
                     For i As Integer = 0 To values.Length - 1
@@ -225,14 +225,14 @@ Public Class clsPROFICY_HISTORIAN_API
             ' Catch below then reports it and returns no rows.
             intLogInterval = CUInt(CInt(lngInterval * 1000))
 
-            result = IHUAPI.ihuRetrieveSampledData(ihuHandel, tags, FromDate, ToDate, ihuSamplingMode.ihuFixedIntervalInterpolated, 0, intLogInterval, tagvalues, errors)
+            result = IHUAPI.ihuRetrieveSampledData(ihuHandle, tags, FromDate, ToDate, ihuSamplingMode.ihuFixedIntervalInterpolated, 0, intLogInterval, tagvalues, errors)
 
             If tagvalues IsNot Nothing Then
                 For j As Integer = 0 To tagvalues.Length - 1
                     retrievevalue = tagvalues(j)
                     ' If no row matches this tag, lngTagConfigId keeps the value from the
                     ' previous tag or the previous call.
-                    dr = MyTagDataTable.Select("TagPath='" & retrievevalue.Tagname.ToString.Replace("'", "''") & "'").FirstOrDefault()
+                    dr = MyTagDataTable.Select("TagPath='" & retrievevalue.Tagname.Replace("'", "''") & "'").FirstOrDefault()
                     If Not dr Is Nothing Then
                         lngTagConfigId = dr("TagConfigId")
                     End If

@@ -262,7 +262,7 @@ Public Class clsPageHeader
 #Region "WaterMark"
         objWaterMarkFontColor = ColorTranslator.FromHtml("DarkGray")
         ' Style 1 is bold. The phrase is built once and reused on every page.
-        objWatermarkFont = FontFactory.GetFont("Times-Roman".ToString, 50, 1, New BaseColor(objWaterMarkFontColor.R, objWaterMarkFontColor.G, objWaterMarkFontColor.B))
+        objWatermarkFont = FontFactory.GetFont("Times-Roman", 50, 1, New BaseColor(objWaterMarkFontColor.R, objWaterMarkFontColor.G, objWaterMarkFontColor.B))
         objWaterMarkPhrase = New Phrase("DEMO APPPLICATION", objWatermarkFont)
         FontFactory.RegisterDirectories()
 #End Region
@@ -283,7 +283,6 @@ Public Class clsPageHeader
 
         Try
 
-            Dim presentTime As DateTime = DateTime.Now
             bf = BaseFont.CreateFont(BaseFont.TIMES_ROMAN, BaseFont.CP1252, BaseFont.NOT_EMBEDDED)
             cb = writer.DirectContent
             headerTemplate = cb.CreateTemplate(100, 100)
@@ -353,9 +352,9 @@ Public Class clsPageHeader
                     HeaderYLimit = HeaderYPosition - LeftTable.TotalHeight - MyLeft_Tables.Rows(forIndex)("SpacingAfter")
                 End If
 
-                ' dblTableCelllWidth is read as a percentage of the content width. With 500 points
+                ' dblTableCellWidth is read as a percentage of the content width. With 500 points
                 ' between margins and a value of 20, the panel is 100 points wide.
-                LeftTable.TotalWidth = (document.PageSize.Width - document.LeftMargin - document.RightMargin) * (objItextSharp.dblTableCelllWidth / 100)
+                LeftTable.TotalWidth = (document.PageSize.Width - document.LeftMargin - document.RightMargin) * (objItextSharp.dblTableCellWidth / 100)
                 LeftTable.WriteSelectedRows(0, -1, document.LeftMargin, HeaderYPosition, writer.DirectContent)
 
             Next
@@ -376,7 +375,7 @@ Public Class clsPageHeader
                     HeaderYLimit = HeaderYPosition - RightTable.TotalHeight - MyRight_Tables.Rows(forIndex)("SpacingAfter")
                 End If
 
-                RightTable.TotalWidth = ((document.PageSize.Width - document.LeftMargin - document.RightMargin) * (objItextSharp.dblTableCelllWidth / 100))
+                RightTable.TotalWidth = ((document.PageSize.Width - document.LeftMargin - document.RightMargin) * (objItextSharp.dblTableCellWidth / 100))
                 ' The x value puts the right panel's right edge on the right margin.
                 RightTable.WriteSelectedRows(0, -1, document.PageSize.Width - document.RightMargin - RightTable.TotalWidth, HeaderYPosition, writer.DirectContent)
             Next

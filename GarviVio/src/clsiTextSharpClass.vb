@@ -16,7 +16,7 @@ Public Class clsiTextSharpClass
     ''' <summary>
     ''' The width of the table built last, as a percentage of the page's content width.
     ''' </summary>
-    Public dblTableCelllWidth As Single = 100
+    Public dblTableCellWidth As Single = 100
 
     ''' <summary>
     ''' The display format, worker and formula table are taken as the callers pass them; the tables
@@ -39,7 +39,7 @@ Public Class clsiTextSharpClass
     Public Function CreateTable(ByVal intTableIndex As Integer, ByVal dtTagData As DataTable) As PdfPTable
         Dim drTable As DataRow = Reports_Tables_DT.Select("ReportId=" & lngReportId & " AND ReportSection='" & strReportSection & "'", "TableSrNo")(intTableIndex)
         Dim drCells() As DataRow = Reports_Tables_Cells_DT.Select("TableId=" & drTable("TableId"), "RowNo,ColumnNo")
-        dblTableCelllWidth = If(Val(drTable("TableWidth") & "") > 0, CSng(Val(drTable("TableWidth"))), 100)
+        dblTableCellWidth = If(Val(drTable("TableWidth") & "") > 0, CSng(Val(drTable("TableWidth"))), 100)
         Dim intColumns As Integer = If(drCells.Length = 0, 1, drCells.Max(Function(c) CInt(c("ColumnNo"))) + 1)
         Dim sngWidths(intColumns - 1) As Single
         For intColumn As Integer = 0 To intColumns - 1
@@ -48,7 +48,7 @@ Public Class clsiTextSharpClass
         Next
         Dim objTable As New PdfPTable(intColumns)
         objTable.SetWidths(sngWidths)
-        objTable.WidthPercentage = dblTableCelllWidth
+        objTable.WidthPercentage = dblTableCellWidth
         objTable.SpacingBefore = CSng(Val(drTable("SpacingBefore") & ""))
         objTable.SpacingAfter = CSng(Val(drTable("SpacingAfter") & ""))
 
@@ -72,7 +72,7 @@ Public Class clsiTextSharpClass
             End If
         Next
         ' A width gives the table its TotalHeight, by which the page header and footer stack tables.
-        objTable.TotalWidth = (objDocument.PageSize.Width - objDocument.LeftMargin - objDocument.RightMargin) * dblTableCelllWidth / 100
+        objTable.TotalWidth = (objDocument.PageSize.Width - objDocument.LeftMargin - objDocument.RightMargin) * dblTableCellWidth / 100
         Return objTable
     End Function
 

@@ -193,7 +193,7 @@ Public Module modSQLite
     ''' Returns 1 when the statement ran without an exception and 0 otherwise. The number of
     ''' affected rows is not reported, so an UPDATE matching no rows still returns 1.
     ''' </summary>
-    Public Function UpdateSQLLiteTabelQuery(ByVal strQuery As String, ByVal strActiveDb As String, Optional ByVal bnlMsgBox As Boolean = True) As Integer
+    Public Function UpdateSQLLiteTabelQuery(ByVal strQuery As String, ByVal strActiveDb As String, Optional ByVal blnMsgBoxAlert As Boolean = True) As Integer
         Dim intRtn As Integer = 0
         Dim SQLConnection As SQLiteConnection = Nothing
         Dim command As SQLiteCommand = Nothing
@@ -206,7 +206,7 @@ Public Module modSQLite
             command.ExecuteScalar()
             intRtn = 1
         Catch ex As Exception
-            If bnlMsgBox Then
+            If blnMsgBoxAlert Then
                 MsgBox(ex.Message, MsgBoxStyle.Information)
             Else
                 WriteErrorLogFile(ex.Message)
