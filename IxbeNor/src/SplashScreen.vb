@@ -4,7 +4,6 @@ Imports GarviVio.modGeneralFunctions
 Imports GarviVio.modProjectFuntion
 Imports GarviVio.modSQLite
 Public NotInheritable Class SplashScreen
-    Dim strDateTime As Date
     ''' <summary>
     ''' The designer enables this timer, so start-up work begins on the first tick after the form
     ''' loads, while the splash is visible.
